@@ -1,0 +1,266 @@
+Imports System.Web.UI
+Imports System.Security.Permissions
+Imports System.ComponentModel
+Imports System.Web
+Imports System.Web.UI.WebControls
+
+''' <summary>
+''' Link button counterpart of RedirectImageButton with the same properties, caching and access
+''' rules.
+''' </summary>
+<DefaultProperty("Text"), ToolboxData("<{0}:RedirectLinkButton runat=server></{0}:RedirectLinkButton>")> _
+Public Class RedirectLinkButton
+    Inherits System.Web.UI.WebControls.LinkButton
+    Implements System.Web.UI.INamingContainer
+
+    ''' <summary>
+    ''' Hides the base Click event. OnClick below never calls the base OnClick, so only handlers
+    ''' attached through this type's Click run.
+    ''' </summary>
+    Public Shadows Event Click As EventHandler
+    ''' <summary>
+    ''' An unset key reads as False, so security is checked by default. Setting it recomputes
+    ''' CanAccess.
+    ''' </summary>
+    <Category("Behavior"), Bindable(False)> _
+    Public Property DontCheckSecurity() As Boolean
+        Get
+            On Error Resume Next
+            Return CBool(ViewState("XChkSec"))
+            Return True
+        End Get
+        Set(ByVal value As Boolean)
+            ViewState("XChkSec") = value
+            SetAccessibility()
+        End Set
+    End Property
+    <Category("Behavior"), Bindable(False)> _
+    Public Property Redirect() As Boolean
+        Get
+            On Error Resume Next
+            Return CBool(ViewState("Redirect"))
+            Return True
+        End Get
+        Set(ByVal value As Boolean)
+            ViewState("Redirect") = value
+        End Set
+    End Property
+    <Category("Popup"), Bindable(False)> _
+    Public Property IsPopup() As Boolean
+        Get
+            On Error Resume Next
+            Return CBool(ViewState("IsPopup"))
+            Return False
+        End Get
+        Set(ByVal value As Boolean)
+            ViewState("IsPopup") = value
+        End Set
+    End Property
+    <Category("Popup"), Bindable(False)> _
+    Public Property Resizable() As Boolean
+        Get
+            On Error Resume Next
+            Return CBool(ViewState("Resizable"))
+            Return False
+        End Get
+        Set(ByVal value As Boolean)
+            ViewState("Resizable") = value
+        End Set
+    End Property
+    <Category("Popup"), Bindable(False)> _
+    Public Property Scrollable() As Boolean
+        Get
+            On Error Resume Next
+            Return CBool(ViewState("Scrollable"))
+            Return False
+        End Get
+        Set(ByVal value As Boolean)
+            ViewState("Scrollable") = value
+        End Set
+    End Property
+    <Category("Popup"), Bindable(False)> _
+    Public Property Statusbar() As Boolean
+        Get
+            On Error Resume Next
+            Return CBool(ViewState("Statusbar"))
+            Return False
+        End Get
+        Set(ByVal value As Boolean)
+            ViewState("Statusbar") = value
+        End Set
+    End Property
+    ''' <summary>
+    ''' Unset reads as 0, because CInt(Nothing) is 0.
+    ''' </summary>
+    <Category("Popup"), Bindable(False)> _
+    Public Property PHeight() As Integer
+        Get
+            On Error Resume Next
+            Return CInt(ViewState("PHeight"))
+            Return 600
+        End Get
+        Set(ByVal value As Integer)
+            ViewState("PHeight") = value
+        End Set
+    End Property
+    <Category("Popup"), Bindable(False)> _
+    Public Property PWidth() As Integer
+        Get
+            On Error Resume Next
+            Return CInt(ViewState("PWidth"))
+            Return 800
+        End Get
+        Set(ByVal value As Integer)
+            ViewState("PWidth") = value
+        End Set
+    End Property
+    ''' <summary>
+    ''' Empty or unset gives ClientID for a popup, so the control reuses one named window, and
+    ''' "_self" otherwise.
+    ''' </summary>
+    <Category("Popup"), Bindable(False)> _
+    Public Property WindowID() As String
+        Get
+            On Error Resume Next
+            Return IIf(Len(ViewState("Window")) = 0, IIf(IsPopup, Me.ClientID, "_self"), ViewState("Window"))
+            Return IIf(IsPopup, Me.ClientID, "_self")
+        End Get
+        Set(ByVal value As String)
+            ViewState("Window") = value
+        End Set
+    End Property
+    <Category("Data"), Bindable(False)> _
+    Public Property URL() As String
+        Get
+            On Error Resume Next
+            Return ViewState("URL")
+            Return ""
+        End Get
+        Set(ByVal value As String)
+            ViewState("URL") = value
+            ' Clearing the cache forces FullURL to be recomputed from the new URL before the
+            ' access check.
+            ViewState("FullURL") = Nothing
+            SetAccessibility()
+        End Set
+    End Property
+    ''' <summary>
+    ''' App-relative form of URL, cached until URL changes. The first match of GetReqAppPath() is
+    ''' removed, ignoring case.
+    ''' </summary>
+    <Category("Data"), Bindable(False)> _
+    Public ReadOnly Property FullURL() As String
+        Get
+            If ViewState("FullURL") Is Nothing Then
+                Try
+                    If System.Text.RegularExpressions.Regex.IsMatch(URL, "https?\:\/\/", System.Text.RegularExpressions.RegexOptions.IgnoreCase + System.Text.RegularExpressions.RegexOptions.Singleline) Then
+                        ViewState("FullURL") = Replace(Me.ResolveUrl(URL), GetReqAppPath(), "", 1, 1, vbTextCompare)
+                    ElseIf Left(URL, 1) = "/" Then
+                        ViewState("FullURL") = Replace(URL, GetReqAppPath(), "", 1, 1, vbTextCompare)
+                    ElseIf Left(URL, 1) = "~" Then
+                        ' "~/x.aspx" becomes "/x.aspx".
+                        ViewState("FullURL") = Mid(URL, 2)
+                    ElseIf Left(URL, 3) = "../" Then
+                        ' Path "/app/a/b/p.aspx" with "../x.aspx" gives "/app/a/b/../x.aspx",
+                        ' which the loop collapses to "/app/a/x.aspx". Segments containing "." are
+                        ' never collapsed.
+                        Dim NewHREF As String = Left(HttpContext.Current.Request.Path, InStrRev(HttpContext.Current.Request.Path, "/")) & URL
+                        Dim RegexFilter As String = "\/[^/\.]*?\/\.\.\/"
+                        Dim Re As System.Text.RegularExpressions.Match = System.Text.RegularExpressions.Regex.Match(NewHREF, RegexFilter)
+                        Do While Re.Success
+                            NewHREF = Replace(NewHREF, Re.Value, "/")
+                            Re = System.Text.RegularExpressions.Regex.Match(NewHREF, RegexFilter)
+                        Loop
+                        ' Climbing above the root is logged, and the value is still used.
+                        If Left(NewHREF, 4) = "/../" Then
+                            MainP.ModuleLog("URL Error, tranversing pass wwwroot: " & NewHREF, modLogging.SeverityLvl.DebugInfo, False, False)
+                        End If
+                        ViewState("FullURL") = Replace(NewHREF, GetReqAppPath(), "", 1, 1, vbTextCompare)
+                    Else
+                        ViewState("FullURL") = Replace(Left(HttpContext.Current.Request.Path, InStrRev(HttpContext.Current.Request.Path, "/")) & URL, GetReqAppPath(), "", 1, 1, vbTextCompare)
+                    End If
+                Catch ex As Exception
+                    ' Left empty so the next read retries; meanwhile the value is "".
+                    ViewState("FullURL") = Nothing
+                End Try
+            End If
+            Return NZStr(ViewState("FullURL"), "")
+        End Get
+    End Property
+    <Category("Behavior"), Bindable(False)> _
+    Public Property AutoPostBack() As Boolean
+        Get
+            On Error Resume Next
+            Return CBool(ViewState("AutoPostBack"))
+            Return True
+        End Get
+        Set(ByVal value As Boolean)
+            ViewState("AutoPostBack") = value
+        End Set
+    End Property
+
+    Protected Overrides Sub Render(ByVal output As HtmlTextWriter)
+
+        On Error Resume Next
+        Me.EnsureChildControls()
+        ' Visible includes the access check, so denied targets render nothing.
+        If Me.Visible Then
+            ' Removed first so that only the generated script is in onClick.
+            Me.Attributes.Remove("onClick")
+            ' Without AutoPostBack the popup runs client-side and "return false;" stops the
+            ' postback. With AutoPostBack the redirect comes from OnClick.
+            Me.Attributes.Add("onClick", IIf(Not AutoPostBack And Redirect, MainP.JSPopupWindowCall(GetReqAppPath() & FullURL, WindowID, PWidth, PHeight, Resizable, Scrollable, Statusbar, IsPopup), "") & IIf(AutoPostBack, "", "return false;"))
+            MyBase.Render(output)
+        End If
+
+    End Sub
+
+    Protected Overrides Sub OnClick(ByVal e As EventArgs)
+
+        ' Handlers run first and may still change URL or Redirect.
+        RaiseEvent Click(Me, e)
+        If Redirect Then
+            HttpContext.Current.Response.Write("<script>" & MainP.JSPopupWindowCall(GetReqAppPath() & FullURL, WindowID, PWidth, PHeight, Resizable, Scrollable, Statusbar, IsPopup) & "</script>")
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Done at Init so Visible is ready when the page first reads it.
+    ''' </summary>
+    Protected Overrides Sub OnInit(ByVal e As EventArgs)
+
+        SetAccessibility()
+
+    End Sub
+
+    Private Sub SetAccessibility()
+
+        On Error Resume Next
+        If DontCheckSecurity Then
+            ViewState("CanAccess") = True
+        Else
+            ' The query string is dropped so only the path is checked.
+            Dim i As Integer = InStr(FullURL, "?")
+            If i > 0 Then
+                ViewState("CanAccess") = CheckMyAccess(Left(FullURL, i - 1), True)
+            Else
+                ViewState("CanAccess") = CheckMyAccess(FullURL, True)
+            End If
+        End If
+
+    End Sub
+
+    Public Overrides Property Visible() As Boolean
+        Get
+            ' A stored False also equals Nothing under "=", so a denied result is rechecked on
+            ' every read.
+            If Me.ViewState("CanAccess") = Nothing Then SetAccessibility()
+            Return MyBase.Visible And Me.ViewState("CanAccess")
+        End Get
+        Set(ByVal value As Boolean)
+            MyBase.Visible = value
+        End Set
+    End Property
+
+
+End Class
