@@ -605,3 +605,54 @@ L_ERR:
     End Sub
 
 End Class
+
+''' <summary>
+''' Handlers that AppSecureMod hands a request to when it answers the request itself.
+''' </summary>
+Public MustInherit Class AppSecureMod_HttpHandler
+    Implements IHttpHandler
+    Public MustOverride Sub ProcessRequest(context As HttpContext) Implements IHttpHandler.ProcessRequest
+    Public ReadOnly Property IsReusable As Boolean Implements IHttpHandler.IsReusable
+        Get
+            Return True
+        End Get
+    End Property
+End Class
+
+''' <summary>OPTIONS pre-flight: the CORS headers are already set, so the answer is headers only.</summary>
+Public Class Empty_HttpHandler
+    Inherits AppSecureMod_HttpHandler
+    Public Overrides Sub ProcessRequest(context As HttpContext)
+        context.Response.SuppressContent = True
+    End Sub
+End Class
+
+''' <summary>The redirect to the no-access page is already queued; nothing else is served.</summary>
+Public Class ErrNoAccess_HttpHandler
+    Inherits AppSecureMod_HttpHandler
+    Public Overrides Sub ProcessRequest(context As HttpContext)
+        context.ApplicationInstance.CompleteRequest()
+    End Sub
+End Class
+
+''' <summary>Sends the browser to the log-in page that AppSecureMod put in Items("ReqLoginAuth").</summary>
+Public Class ErrNoLogin_HttpHandler
+    Inherits AppSecureMod_HttpHandler
+    Public Overrides Sub ProcessRequest(context As HttpContext)
+        context.Response.Redirect(context.Items("ReqLoginAuth"), False)
+    End Sub
+End Class
+
+Public Class JSONErrNoAccess_HttpHandler
+    Inherits AppSecureMod_HttpHandler
+    Public Overrides Sub ProcessRequest(context As HttpContext)
+        SendJSON(ResultCodes.NoAccess, "No access", "")
+    End Sub
+End Class
+
+Public Class JSONErrNoLogin_HttpHandler
+    Inherits AppSecureMod_HttpHandler
+    Public Overrides Sub ProcessRequest(context As HttpContext)
+        SendJSON(ResultCodes.NoAccess_NoLogin, "Not logged in", "")
+    End Sub
+End Class

@@ -3,7 +3,6 @@ Imports System.Web
 Imports System.Web.Security
 Imports System.Web.UI
 Imports System.Web.UI.WebControls
-Imports System.Text.StringBuilder
 
 Partial Public Class SecGroupPermissions
     Inherits System.Web.UI.Page

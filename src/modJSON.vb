@@ -12,6 +12,8 @@ Module modJSON
         Success = -1
         NoAccess = 1
         NoAccess_NoLogin = 2
+        NotLoggedIn = NoAccess_NoLogin
+        ExceptionThrown = 3
         'User Defined
         Custom = 10000
     End Enum
