@@ -292,7 +292,7 @@ L1:
 
             If Redirect Then RedirectToURL(RedirectURL, False)
         End With
-        Return True
+        Return 1
 L0:
         Return 0
     End Function
