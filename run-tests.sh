@@ -3,7 +3,7 @@
 set -uo pipefail
 cd "$(dirname "$0")"
 ./site.sh start || { ./site.sh stop; exit 1; }
-dotnet test tests/CalreDor.Tests -nologo
+MONO_IOMAP=all dotnet test tests/CalreDor.Tests -nologo
 rc=$?
 ./site.sh stop
 exit $rc

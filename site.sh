@@ -40,12 +40,13 @@ start() {
   dotnet build "$ROOT/src/CalreDor.vbproj" -nologo -v q
   dotnet build "$ROOT/stubs/SqlServer" -c Release -nologo -v q
   dotnet build "$ROOT/stubs/LdapServer" -c Release -nologo -v q
-  start_bg sqlserver dotnet run --no-build -c Release --project "$ROOT/stubs/SqlServer" -- --script "$ROOT/src/Database/Security.sql"
-  start_bg ldap dotnet run --no-build -c Release --project "$ROOT/stubs/LdapServer"
+  start_bg sqlserver dotnet "$ROOT/stubs/SqlServer/bin/Release/net10.0/SqlServerStandIn.dll" --script "$ROOT/src/Database/Security.sql"
+  start_bg ldap dotnet "$ROOT/stubs/LdapServer/bin/Release/net10.0/LdapServer.dll"
   wait_port 14330 sqlserver
   wait_port 3890 ldap
   export VBC_EXE=${NUGET_PACKAGES:-$HOME/.nuget/packages}/microsoft.codedom.providers.dotnetcompilerplatform/3.11.1/tools/Roslyn472/vbc.exe
   export PATH=$ROOT/host:$PATH MONO_IOMAP=all
+  mkdir -p /tmp/CalreDorLogs
   start_bg fastcgi fastcgi-mono-server4 /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:$FCGI /loglevels=Standard /printlog=True
   wait_port "$FCGI" fastcgi
   sed -e "s|@ROOT@|$ROOT|g" -e "s|@RUN@|$RUN|g" -e "s|@PORT@|$PORT|g" -e "s|@FCGI@|$FCGI|g" "$ROOT/host/nginx.conf" > "$RUN/nginx.conf"

@@ -23,7 +23,12 @@ Public Class AppSecureMod
 
         'Wire up the Session_Start 
         Dim Session_Start As SessionStateModule = CType(context.Modules("Session"), SessionStateModule)
-        AddHandler Session_Start.Start, AddressOf Me.Session_Start
+        If Session_Start IsNot Nothing Then
+            AddHandler Session_Start.Start, AddressOf Me.Session_Start
+        Else
+            'Under Mono the modules are not reachable while they are initialised: a new session is met once its state is acquired
+            AddHandler context.PostAcquireRequestState, Sub(s, e) If HttpContext.Current.Session IsNot Nothing AndAlso HttpContext.Current.Session.IsNewSession Then Me.Session_Start(s, e)
+        End If
 
         InitApp(False, True, "")
 
@@ -607,10 +612,11 @@ L_ERR:
 End Class
 
 ''' <summary>
-''' Handlers that AppSecureMod hands a request to when it answers the request itself.
+''' Handlers that AppSecureMod hands a request to when it answers the request itself; they keep the
+''' session state so that what the module wrote to it (such as "prelogin") is saved.
 ''' </summary>
 Public MustInherit Class AppSecureMod_HttpHandler
-    Implements IHttpHandler
+    Implements IHttpHandler, IRequiresSessionState
     Public MustOverride Sub ProcessRequest(context As HttpContext) Implements IHttpHandler.ProcessRequest
     Public ReadOnly Property IsReusable As Boolean Implements IHttpHandler.IsReusable
         Get

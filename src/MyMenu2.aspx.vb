@@ -20,7 +20,7 @@ Public Class MyMenu2
     Protected WithEvents hlnkLogOut As Global.System.Web.UI.WebControls.HyperLink
     Protected WithEvents options As Global.System.Web.UI.HtmlControls.HtmlGenericControl
     Protected WithEvents litSubMenu As Global.System.Web.UI.WebControls.Literal
-    Protected WithEvents Content As Global.System.Web.UI.HtmlControls.HtmlIframe
+    Protected WithEvents Content As Global.System.Web.UI.HtmlControls.HtmlContainerControl
 
     'This call is required by the Web Form Designer.
     <System.Diagnostics.DebuggerStepThrough()> Private Sub InitializeComponent()

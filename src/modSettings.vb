@@ -7,8 +7,11 @@ Module modSettings
     Friend Sub SaveCookieSetting(ModuleName As String, Key As String, Data As String, Optional DaysToExpiry As Integer = 100)
         Dim oCook As HttpCookie = Nothing
 
-        ' Starting from the incoming cookie keeps the module's other keys when one key is saved.
-        If HttpContext.Current.Request.Cookies(ModuleName) IsNot Nothing Then
+        ' Starting from the cookie already set in this response, else the incoming one, keeps the module's
+        ' other keys when one key is saved (Mono does not copy response cookies into the request's).
+        If Array.IndexOf(HttpContext.Current.Response.Cookies.AllKeys, ModuleName) >= 0 Then
+            oCook = HttpContext.Current.Response.Cookies(ModuleName)
+        ElseIf HttpContext.Current.Request.Cookies(ModuleName) IsNot Nothing Then
             oCook = HttpContext.Current.Request.Cookies(ModuleName)
         End If
 
@@ -27,7 +30,7 @@ Module modSettings
         ' The cookie is marked secure only when the request came over HTTPS.
         oCook.Secure = HttpContext.Current.Request.IsSecureConnection
 
-        HttpContext.Current.Response.Cookies.Add(oCook)
+        HttpContext.Current.Response.Cookies.Set(oCook)
     End Sub
 
     Friend Function GetCookieSetting(ModuleName As String, Key As String, Optional DefaultIfBlank As String = "") As String
