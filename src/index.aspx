@@ -10,6 +10,10 @@
             for (var i = 0; i < subs.length; i++) subs[i].style.display = (subs[i].id == name + 's') ? '' : 'none';
             if (url) document.getElementById('Content').src = url;
         }
+        // Opens a sub-menu link in the frame.
+        function LinkTo(url, link) {
+            document.getElementById('Content').src = url;
+        }
     </script>
 </head>
 <body>
