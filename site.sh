@@ -33,6 +33,7 @@ stop() {
     fi
   done
   pkill -f "fastcgi-mono-server4.exe.*127.0.0.1:$FCGI" 2>/dev/null || true
+  pkill -f "$ROOT/stubs/(SqlServer|LdapServer)/bin/" 2>/dev/null || true
 }
 
 start() {

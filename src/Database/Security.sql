@@ -202,6 +202,7 @@ INSERT INTO tblSecGroupPermissions (SecGroupID, RelativeURL, MenuName, MenuType)
 INSERT INTO tblSecGroupPermissions (SecGroupID, RelativeURL) VALUES (3, N'/Security/SecEditResGroup.aspx');
 INSERT INTO tblSecGroupPermissions (SecGroupID, RelativeURL) VALUES (3, N'/Security/Pickers/PersonPicker.aspx');
 INSERT INTO tblSecGroupPermissions (SecGroupID, RelativeURL) VALUES (3, N'/Security/Pickers/TargetPicker.aspx');
+INSERT INTO tblSecGroupPermissions (SecGroupID, RelativeURL) VALUES (3, N'/Security/ControlsExample.aspx');
 
 -- Web parts: the JSON.ashx actions, and a JSONDB sample (two result sets, its own login's row and groups)
 INSERT INTO tblSecWebParts (WebPartID, HandlerURL) VALUES (N'Login.json', N'/JSON.ashx?Action=Login');
@@ -230,4 +231,20 @@ INSERT INTO tblSecGroupPermissions (SecGroupID, RelativeURL) VALUES
 
 -- Catalogue of the resources above
 INSERT INTO tblSecGroupPermissions (SecGroupID, RelativeURL) SELECT DISTINCT -1, RelativeURL FROM tblSecGroupPermissions;
+GO
+
+/* Directory group sync (Web.config ExtAuthUserGroupSyncSP), run after each directory log-in as
+   EXEC dbo.spSec_ExtAuthGroupSync LoginID, N'domain', N'|DOMAIN\Group|...': adds the login to every
+   group named in the list that it is not yet in. Seeded: the group for the directory's Portal Users. */
+CREATE PROCEDURE dbo.spSec_ExtAuthGroupSync @LoginID INT, @Domain NVARCHAR(200), @Groups NVARCHAR(MAX)
+AS
+BEGIN
+    INSERT INTO tblSecGroupPersons (SecGroupID, LoginID)
+    SELECT G.SecGroupID, @LoginID FROM tblSecGroups G
+    WHERE N'|' + @Groups + N'|' LIKE N'%|' + G.SecGroupName + N'|%'
+      AND NOT EXISTS (SELECT 1 FROM tblSecGroupPersons P WHERE P.SecGroupID = G.SecGroupID AND P.LoginID = @LoginID)
+END
+GO
+
+INSERT INTO tblSecGroups (SecGroupName) VALUES (N'CORP\Portal Users');
 GO

@@ -1,6 +1,7 @@
 ' SQL Server stand-in (stub): the query engine of the SQL Server replacement in this folder. It stands in for SQL
 ' Server itself: the T-SQL the project sends is run statement by statement, each translated to SQLite and executed
-' on one in-memory SQLite database (Microsoft.Data.Sqlite) that is loaded from the database script at start.
+' on one in-memory SQLite database (Microsoft.Data.Sqlite) that is loaded from the database script at start;
+' the script's functions and stored procedures run their T-SQL bodies on each call.
 Imports System.Globalization
 Imports System.IO
 Imports System.Security.Cryptography
@@ -21,6 +22,11 @@ Public Class Ctx
     Public Out As New List(Of StmtResult)
 End Class
 
+''' <summary>A stored procedure: its parameters (name, of a text type, default expression or Nothing) and body.</summary>
+Public Class Proc
+    Public Name As String, Body As List(Of Stmt), Pars As New List(Of (Name As String, Text As Boolean, Def As List(Of Tok)))
+End Class
+
 Public Class Engine
     Public Const DateFmt As String = "yyyy-MM-dd HH:mm:ss.fff"
     Private ReadOnly Db As New SqliteConnection("Data Source=:memory:")
@@ -28,6 +34,7 @@ Public Class Engine
     Private ReadOnly NumCols As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly Texty As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {"char", "nchar", "varchar", "nvarchar", "text", "ntext", "uniqueidentifier", "sysname", "xml"}
     Private ReadOnly StrFns As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {"LTRIM", "RTRIM", "UPPER", "LOWER", "tsql_left", "tsql_right", "SUBSTRING", "REPLACE", "CHAR", "NCHAR", "REPLICATE"}
+    Private ReadOnly Procs As New Dictionary(Of String, Proc)(StringComparer.OrdinalIgnoreCase)
     Private ReadOnly NotAliases As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {"END", "NULL", "AND", "OR", "NOT", "THEN", "ELSE", "DESC", "ASC"}
 
     Public Sub New()
@@ -106,8 +113,12 @@ Public Class Engine
                     ExecList(s.B, c)
                 End If
             Case "EXEC"
-                Dim t = StripDbo(s.Toks)
-                Throw New SqlError(2812, "Could not find stored procedure '" & If(t.Count > 1, t(1).T, "") & "'.")
+                Dim t = StripDbo(s.Toks), pr = FindProc(If(t.Count > 1, t(1).T, "")), args As New List(Of KeyValuePair(Of String, Object))
+                For Each a In SplitTop(t, 2, t.Count)
+                    Dim named = a.Count > 2 AndAlso a(0).K = "V"c AndAlso a(1).P("=")
+                    args.Add(New KeyValuePair(Of String, Object)(If(named, a(0).T, Nothing), Eval(a.GetRange(If(named, 2, 0), a.Count - If(named, 2, 0)), c)))
+                Next
+                CallProc(pr, args, c)
             Case "DECLARE"
                 For Each d In SplitTop(s.Toks, 1, s.Toks.Count)
                     If d.Count = 0 OrElse d(0).K <> "V"c Then Throw New SqlError(102, "Incorrect syntax near 'DECLARE'.")
@@ -119,7 +130,7 @@ Public Class Engine
             Case "RETURN"
                 If s.Toks.Count > 1 Then c.Ret = Eval(s.Toks.GetRange(1, s.Toks.Count - 1), c)
                 c.Returned = True
-            Case "CREATE" : CreateFunction(StripDbo(s.Toks))
+            Case "CREATE" : If s.Toks(1).W("FUNCTION") Then CreateFunction(StripDbo(s.Toks)) Else CreateProcedure(StripDbo(s.Toks))
             Case "SQL" : RunSql(s.Toks, c)
         End Select
     End Sub
@@ -264,7 +275,6 @@ Public Class Engine
 
     ''' <summary>CREATE FUNCTION name(@a type, ...) RETURNS type AS BEGIN ... RETURN expr END: the body runs on each call.</summary>
     Private Sub CreateFunction(t As List(Of Tok))
-        If Not t(1).W("FUNCTION") Then Throw New SqlError(50000, "CREATE PROCEDURE is not supported by the stand-in.")
         Dim po = t.FindIndex(Function(x) x.P("(")), pc = Match(t, po), a = FindTop(t, pc + 1, "AS"), p = a + 1
         If a < 0 OrElse t(pc + 2).W("TABLE") Then Throw New SqlError(50000, "Only scalar functions are supported by the stand-in.")
         Dim names = SplitTop(t, po + 1, pc).Select(Function(x) x(0).T).ToArray()
@@ -280,6 +290,48 @@ Public Class Engine
         ExecList(body, c)
         Return c.Ret
     End Function
+
+    ''' <summary>CREATE PROC[EDURE] name [(]@a type [= default] [OUTPUT], ...[)] AS body: kept by name; its body runs on each EXEC.</summary>
+    Private Sub CreateProcedure(t As List(Of Tok))
+        Dim a = FindTop(t, 3, "AS"), p = a + 1, b = 3, pr As New Proc With {.Name = t(2).T}
+        If a < 0 Then Throw New SqlError(156, "Incorrect syntax near the keyword 'PROCEDURE'.")
+        If Procs.ContainsKey(pr.Name) Then Throw New SqlError(2714, "There is already an object named '" & pr.Name & "' in the database.")
+        If t(3).P("(") AndAlso Match(t, 3) = a - 1 Then b = 4 : a -= 1
+        For Each it In SplitTop(t, b, a)
+            Dim eq = it.FindIndex(Function(x) x.P("=")), def = If(eq > 0, it.Skip(eq + 1).TakeWhile(Function(x) Not x.W("OUTPUT") AndAlso Not x.W("OUT")).ToList(), Nothing)
+            pr.Pars.Add((it(0).T, Texty.Contains(it(1).T), def))
+        Next
+        pr.Body = ParseBlock(t, p, Nothing)
+        Procs(pr.Name) = pr
+    End Sub
+
+    Public Function FindProc(name As String) As Proc
+        Dim pr As Proc = Nothing
+        If Not Procs.TryGetValue(name, pr) Then Throw New SqlError(2812, "Could not find stored procedure '" & name & "'.")
+        Return pr
+    End Function
+
+    ''' <summary>Runs a stored procedure: the arguments (by position, or by name when Key is set) are bound to its
+    ''' parameters as values, missing ones take their defaults; its results and RETURN value go to the caller.</summary>
+    Public Sub CallProc(pr As Proc, args As List(Of KeyValuePair(Of String, Object)), c As Ctx)
+        Dim pc As New Ctx With {.User = c.User, .Out = c.Out}
+        For i = 0 To args.Count - 1
+            Dim k = If(args(i).Key, If(i < pr.Pars.Count, pr.Pars(i).Name, ""))
+            If Not pr.Pars.Any(Function(x) x.Name.Equals(k, StringComparison.OrdinalIgnoreCase)) Then Throw New SqlError(8144, "Procedure or function " & pr.Name & " has too many arguments specified.")
+            pc.Vars(k) = args(i).Value
+        Next
+        For Each x In pr.Pars
+            If pc.Vars.ContainsKey(x.Name) Then
+                If x.Text AndAlso pc.Vars(x.Name) IsNot Nothing Then pc.Vars(x.Name) = Str(pc.Vars(x.Name))
+            ElseIf x.Def IsNot Nothing Then
+                pc.Vars(x.Name) = Eval(x.Def, New Ctx())
+            Else
+                Throw New SqlError(201, "Procedure or function '" & pr.Name & "' expects parameter '" & x.Name & "', which was not supplied.")
+            End If
+        Next
+        ExecList(pr.Body, pc)
+        c.RowCount = pc.RowCount : c.Ret = If(pc.Ret, 0L)
+    End Sub
 
     ' ---------------- translation of one statement or expression to SQLite ----------------
 

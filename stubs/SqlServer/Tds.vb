@@ -162,34 +162,35 @@ Public Class TdsSession
     ''' <summary>SQL batch or RPC: runs it on the engine and writes results, counts and errors.</summary>
     Private Sub Execute(m As Byte(), rpc As Boolean, w As Wr)
         Dim r As New Rd(m, BitConverter.ToInt32(m, 0)), c As New Ctx With {.User = User}, err As SqlError = Nothing
-        Dim sql As String = Nothing
+        Dim sql As String = Nothing, proc As String = Nothing, ps As New List(Of KeyValuePair(Of String, Object))
         Try
             If Not rpc Then
                 sql = Encoding.Unicode.GetString(m, r.P, m.Length - r.P)
             Else
-                Dim nl = r.U16(), proc = If(nl = &HFFFF, If(r.U16() = 10, "sp_executesql", "sp_#"), r.Str(nl))
+                Dim nl = r.U16()
+                proc = If(nl = &HFFFF, If(r.U16() = 10, "sp_executesql", "sp_#"), r.Str(nl))
                 r.U16()
-                Dim ps As New List(Of KeyValuePair(Of String, Object))
                 While r.P < m.Length AndAlso m(r.P) <> &HFF AndAlso m(r.P) <> &H80
                     Dim name = r.Str(r.U8())
                     r.U8()
-                    ps.Add(New KeyValuePair(Of String, Object)(name, ReadParam(r)))
+                    ps.Add(New KeyValuePair(Of String, Object)(If(name = "", Nothing, name), ReadParam(r)))
                 End While
-                If Not proc.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) Then Throw New SqlError(2812, "Could not find stored procedure '" & proc & "'.")
-                sql = CStr(ps(0).Value)
-                For i = 2 To ps.Count - 1
-                    c.Vars(ps(i).Key) = ps(i).Value
-                Next
+                If proc.Equals("sp_executesql", StringComparison.OrdinalIgnoreCase) Then
+                    sql = CStr(ps(0).Value)
+                    For i = 2 To ps.Count - 1
+                        c.Vars(ps(i).Key) = ps(i).Value
+                    Next
+                End If
             End If
             SyncLock Eng
-                Eng.Run(sql, c)
+                If sql IsNot Nothing Then Eng.Run(sql, c) Else Eng.CallProc(Eng.FindProc(proc.Split("."c).Last().Trim("["c, "]"c)), ps, c)
             End SyncLock
         Catch e As SqlError
             err = e
         Catch e As Exception
             err = New SqlError(50000, e.Message)
         End Try
-        If err IsNot Nothing Then Console.Error.WriteLine("error " & err.Number & ": " & err.Message & vbLf & "   in: " & sql)
+        If err IsNot Nothing Then Console.Error.WriteLine("error " & err.Number & ": " & err.Message & vbLf & "   in: " & If(sql, "RPC " & proc))
         For Each res In c.Out
             WriteResult(w, res, If(rpc, &HFF, &HFD))
         Next
@@ -201,7 +202,7 @@ Public Class TdsSession
             w.Token(&HAA, e)
         End If
         If rpc Then
-            w.U8(&H79) : w.Raw(BitConverter.GetBytes(If(err Is Nothing, 0, -6)))
+            w.U8(&H79) : w.Raw(BitConverter.GetBytes(If(err Is Nothing, CInt(If(c.Ret, 0)), -6)))
             w.Done(&HFE, If(err Is Nothing, 0, 2), &HE0, 0)
         Else
             w.Done(&HFD, If(err Is Nothing, 0, 2), 0, 0)
