@@ -79,7 +79,7 @@ Public Class TargetPicker
         Else
             ' Postbacks raised by child controls carry a source and skip this branch. Their own
             ' handlers rebuild the grid.
-            If Len(Request.Form(postEventSourceID)) = 0 Then
+            If Len(Request.Form(postEventSourceID)) = 0 OrElse Request.Form(postEventSourceID) = UniqueID Then
                 Select Case Request.Form(postEventArgumentID)
 
                     Case "Refresh"

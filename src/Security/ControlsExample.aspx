@@ -4,7 +4,7 @@
 <html>
 <head runat="server">
     <title>Access-aware controls</title>
-    <cd:PageResource ID="prStyles" runat="server" res="styles/site.css, styles/menu.css" />
+    <cd:PageResource ID="prStyles" runat="server" res="/site.css, /menu.css" />
 </head>
 <body>
     <form id="Form1" runat="server">

@@ -86,12 +86,14 @@ Public Class SiteClient
         For Each M As Match In Regex.Matches(Html, "<select\b[^>]*>(.*?)</select>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             Dim Name = Attr(M.Value, "name")
             Dim Sel = Regex.Match(M.Groups(1).Value, "<option\b[^>]*selected[^>]*>", RegexOptions.IgnoreCase)
-            If Not Sel.Success Then Sel = Regex.Match(M.Groups(1).Value, "<option\b[^>]*>", RegexOptions.IgnoreCase)
+            ' A list box (size or multiple) with nothing selected posts nothing; a drop-down posts its first option.
+            If Not Sel.Success AndAlso Not Regex.IsMatch(M.Value, "^<select\b[^>]*\b(size|multiple)\b", RegexOptions.IgnoreCase) Then Sel = Regex.Match(M.Groups(1).Value, "<option\b[^>]*>", RegexOptions.IgnoreCase)
             If Name IsNot Nothing AndAlso Sel.Success Then Fields(Name) = Attr(Sel.Value, "value")
         Next
         For Each M As Match In Regex.Matches(Html, "<textarea\b[^>]*>(.*?)</textarea>", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             Dim Name = Attr(M.Value, "name")
-            If Name IsNot Nothing Then Fields(Name) = WebUtility.HtmlDecode(M.Groups(1).Value)
+            ' A browser drops one line break that directly follows <textarea>.
+            If Name IsNot Nothing Then Fields(Name) = Regex.Replace(WebUtility.HtmlDecode(M.Groups(1).Value), "^\r?\n", "")
         Next
         Return Fields
     End Function
