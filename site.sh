@@ -48,7 +48,9 @@ start() {
   export VBC_EXE=${NUGET_PACKAGES:-$HOME/.nuget/packages}/microsoft.codedom.providers.dotnetcompilerplatform/3.11.1/tools/Roslyn472/vbc.exe
   export PATH=$ROOT/host:$PATH MONO_IOMAP=all
   mkdir -p /tmp/CalreDorLogs
-  start_bg fastcgi fastcgi-mono-server4 /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:$FCGI /loglevels=Standard /printlog=True
+  cp -fL /usr/lib/mono/4.5/fastcgi-mono-server4.exe "$RUN/"
+  cp -f "$ROOT/host/fastcgi-mono-server4.exe.config" "$RUN/"
+  start_bg fastcgi mono "$RUN/fastcgi-mono-server4.exe" /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:$FCGI /loglevels=Standard /printlog=True
   wait_port "$FCGI" fastcgi
   sed -e "s|@ROOT@|$ROOT|g" -e "s|@RUN@|$RUN|g" -e "s|@PORT@|$PORT|g" -e "s|@FCGI@|$FCGI|g" "$ROOT/host/nginx.conf" > "$RUN/nginx.conf"
   nginx -c "$RUN/nginx.conf"

@@ -23,4 +23,16 @@ Public Class DirectoryLoginTests
         Assert.Equal(-1, CInt(Browser.Part("LoginInfo.json", New With {.x = 1})("RetData")("LoginID")))
         Assert.Equal(Before + 1, CInt(ExecSQLScalar(Failed)))
     End Sub
+
+    ' Mono's LDAP client throws on its reader thread when a connection closes; the host runs with the
+    ' legacy unhandled-exception policy (host/fastcgi-mono-server4.exe.config) so the site stays up.
+    <Fact>
+    Public Sub SiteKeepsAnsweringAfterManyDirectoryLogins()
+        For i As Integer = 1 To 25
+            Dim Browser As New SiteClient()
+            Assert.Equal(10000, CInt(Browser.Login("jdoe", "wrong")("RetVal")))
+            Assert.Equal(-1, CInt(Browser.Login("jdoe", "Winter#2024")("RetVal")))
+        Next
+        Assert.Equal(Net.HttpStatusCode.OK, New SiteClient().GetPage("/Portal/UsageTerms.htm").StatusCode)
+    End Sub
 End Class
