@@ -247,14 +247,14 @@ Module Main
         Return _HasPermission(RelURL, LoginID)
     End Function
 
-    'Web parts are granted as resources named "/" & WebPartID
+    'Web parts are granted in tblSecWebPartPermissions, by the group rules of _HasPermission
     Friend Function CheckGuestAccessWebPart(ByVal WebPartID As String) As Boolean
-        Return _HasPermission("/" & WebPartID, -1)
+        Return _HasWebPartPermission(WebPartID, -1)
     End Function
 
     Friend Function CheckUserAccessWebPart(ByVal LoginID As Integer, ByVal WebPartID As String) As Boolean
         If LoginID <= 0 Then Return False
-        Return _HasPermission("/" & WebPartID, LoginID)
+        Return _HasWebPartPermission(WebPartID, LoginID)
     End Function
 
     'Whether the current session may open an application-relative URL (query ignored)
@@ -296,6 +296,11 @@ Module Main
         Loop
         Return NZInt(_ScalarP("SELECT COUNT(*) FROM tblSecGroupPermissions WHERE (SecGroupID=@g OR SecGroupID IN (SELECT SecGroupID FROM tblSecGroupPersons WHERE LoginID=@l)) " &
                               "AND (LOWER(RelativeURL) IN (" & InList & ") OR LOWER(LEFT(RelativeURL, @n))=@q)", Ps.ToArray()), 0) > 0
+    End Function
+
+    Private Function _HasWebPartPermission(ByVal WebPartID As String, ByVal LoginID As Integer) As Boolean
+        Return NZInt(_ScalarP("SELECT COUNT(*) FROM tblSecWebPartPermissions WHERE (SecGroupID=@g OR SecGroupID IN (SELECT SecGroupID FROM tblSecGroupPersons WHERE LoginID=@l)) AND LOWER(WebPartID)=@w",
+                              SPI("@g", IIf(LoginID > 0, EveryoneGroupID, GuestGroupID)), SPI("@l", LoginID), SPI("@w", LCase(Trim(NZStr(WebPartID, ""))))), 0) > 0
     End Function
 
 #End Region

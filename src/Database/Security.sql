@@ -13,7 +13,7 @@
    login 'admin' (LoginID 1, password 'admin123', status A) in Everyone and Administrators.
    RelativeURL values are site paths without the application path, with a leading slash;
    SecGroupID -1 rows are the resource catalogue ("Default") that UpdateSecDB keeps.
-   A web part is granted to a group as the resource '/' + WebPartID (e.g. /Login.json).
+   A web part is granted to a group by a row of tblSecWebPartPermissions (not a resource: no file).
    A JSONDB web part carries its SQL in HandlerURL's PartSQL query value (avoid + % & there). */
 
 CREATE TABLE tblSecLogins (
@@ -75,6 +75,12 @@ CREATE TABLE tblSecWebParts (
     CacheDurationS INT NOT NULL DEFAULT 0,
     CacheOnParams NVARCHAR(400) NOT NULL DEFAULT N'',
     LogType INT NOT NULL DEFAULT 0
+);
+
+CREATE TABLE tblSecWebPartPermissions (
+    SecGroupID INT NOT NULL,
+    WebPartID NVARCHAR(200) NOT NULL,                  -- tblSecWebParts.WebPartID
+    PRIMARY KEY (SecGroupID, WebPartID)
 );
 
 CREATE TABLE tblSecSessions (
@@ -223,11 +229,11 @@ INSERT INTO tblSecWebParts (WebPartID, HandlerURL) VALUES (N'UserNameFree.json',
 INSERT INTO tblSecWebParts (WebPartID, HandlerURL) VALUES (N'SaveNote.json', N'/JSONDB.ashx?PartSQL=DELETE FROM tblSecLookup WHERE LookupCat=N''Note'' AND LookupKey={{@@Username}}; INSERT INTO tblSecLookup (LookupCat, LookupKey, LookupValue) VALUES (N''Note'', {{@@Username}}, {{Note|nvarchar|encryptbase64}}); SELECT 1 AS Success, N''Saved'' AS RetMsg');
 
 -- Web part grants: Guest gets the log-in actions, Everyone the rest
-INSERT INTO tblSecGroupPermissions (SecGroupID, RelativeURL) VALUES
-    (1, N'/Login.json'), (1, N'/Login2FA.json'), (1, N'/LoginTnC.json'), (1, N'/LoginTnC_X.json'),
-    (1, N'/LoginViaRememberMe.json'), (1, N'/LoginInfo.json'), (1, N'/Logout.json'), (1, N'/CanAccess.json'),
-    (1, N'/GetMenu.json'), (2, N'/VerifyPassword.json'), (2, N'/ChangeMyPassword.json'), (2, N'/MyInfo.json'),
-    (2, N'/MyGroups.json'), (2, N'/SetMyName.json'), (2, N'/UserNameFree.json'), (2, N'/SaveNote.json');
+INSERT INTO tblSecWebPartPermissions (SecGroupID, WebPartID) VALUES
+    (1, N'Login.json'), (1, N'Login2FA.json'), (1, N'LoginTnC.json'), (1, N'LoginTnC_X.json'),
+    (1, N'LoginViaRememberMe.json'), (1, N'LoginInfo.json'), (1, N'Logout.json'), (1, N'CanAccess.json'),
+    (1, N'GetMenu.json'), (2, N'VerifyPassword.json'), (2, N'ChangeMyPassword.json'), (2, N'MyInfo.json'),
+    (2, N'MyGroups.json'), (2, N'SetMyName.json'), (2, N'UserNameFree.json'), (2, N'SaveNote.json');
 
 -- Catalogue of the resources above
 INSERT INTO tblSecGroupPermissions (SecGroupID, RelativeURL) SELECT DISTINCT -1, RelativeURL FROM tblSecGroupPermissions;

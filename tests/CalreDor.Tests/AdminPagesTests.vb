@@ -97,18 +97,13 @@ Public Class AdminPagesTests
         Assert.Equal("T", ExecSQLScalar("SELECT DeadLink FROM tblSecGroupPermissions WHERE RelativeURL=" & SQLQuotes(Dead)))
         Assert.Equal(1, Count("tblSecGroupPermissions WHERE SecGroupID=-1 AND RelativeURL=N'/Security/Pickers/*.*'"))
         Assert.Contains(Dead & " <B>(dead)</B>", Browser.LastBody)
-        Dim Before As DataTable = Nothing
-        ExecSQLDR("SELECT * FROM tblSecGroupPermissions", Before)
         Browser.GetPage(Page & "GP&REMOVE=Y")
         Assert.Equal(0, Count("tblSecGroupPermissions WHERE RelativeURL=" & SQLQuotes(Dead)))
         Assert.Equal(1, Count("tblSecGroupPermissions WHERE SecGroupID=" & GID))
-        ' Put back what it removed that other tests use (the web-part grants are not files).
-        Dim Q = Function(V As Object) If(IsDBNull(V), "NULL", SQLQuotes(V))
-        For Each Row As DataRow In Before.Rows
-            If CStr(Row("RelativeURL")) <> Dead Then ExecSQLNonQuery("IF NOT EXISTS (SELECT 1 FROM tblSecGroupPermissions WHERE SecGroupID=" & Row("SecGroupID") & " AND RelativeURL=" & Q(Row("RelativeURL")) & ") INSERT INTO tblSecGroupPermissions (SecGroupID, RelativeURL, MenuName, MenuType, TargetFrame, DefaultCss, MouseOverCss, Context, DeadLink) VALUES (" &
-                String.Join(", ", {CStr(Row("SecGroupID")), Q(Row("RelativeURL")), Q(Row("MenuName")), Q(Row("MenuType")), Q(Row("TargetFrame")), Q(Row("DefaultCss")), Q(Row("MouseOverCss")), Q(Row("Context")), "N'F'"}) & ")")
-        Next
-        Assert.Equal(Before.Rows.Count - 1, Count("tblSecGroupPermissions"))
+        ' Web-part grants are not files: a guest still signs in, a signed-in user still gets his parts.
+        Dim Visitor As New SiteClient()
+        Assert.Equal(-1, CInt(Visitor.Login("admin", "admin123")("RetVal")))
+        Assert.NotEmpty(Visitor.Part("MyGroups.json", New With {.x = 1})("RetData")("Tbl")("Rows"))
     End Sub
 
     <Fact>

@@ -53,7 +53,7 @@ Public Class SiteJobsTests
         Assert.False(Resp.Headers.Contains("Access-Control-Allow-Origin"))
 
         Dim PartID As String = SiteClient.UniqueName("admins") & ".json"
-        ExecSQLNonQuery("INSERT INTO tblSecWebParts (WebPartID, HandlerURL) VALUES (" & SQLQuotes(PartID) & ", N'/JSONDB.ashx?PartSQL=SELECT COUNT(*) AS Groups FROM tblSecGroups'); INSERT INTO tblSecGroupPermissions (SecGroupID, RelativeURL) VALUES (3, " & SQLQuotes("/" & PartID) & ")")
+        ExecSQLNonQuery("INSERT INTO tblSecWebParts (WebPartID, HandlerURL) VALUES (" & SQLQuotes(PartID) & ", N'/JSONDB.ashx?PartSQL=SELECT COUNT(*) AS Groups FROM tblSecGroups'); INSERT INTO tblSecWebPartPermissions (SecGroupID, WebPartID) VALUES (3, " & SQLQuotes(PartID) & ")")
         Dim User As New SiteClient(), Name As String = SiteClient.UniqueName("wp")
         SiteClient.NewUser(Name, "pw-" & Name)
         User.Login(Name, "pw-" & Name)
