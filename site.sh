@@ -48,6 +48,10 @@ start() {
   export VBC_EXE=${NUGET_PACKAGES:-$HOME/.nuget/packages}/microsoft.codedom.providers.dotnetcompilerplatform/3.11.1/tools/Roslyn472/vbc.exe
   export PATH=$ROOT/host:$PATH MONO_IOMAP=all
   mkdir -p /tmp/CalreDorLogs
+  # A copy, so that Mono reads host/fastcgi-mono-server4.exe.config beside it (legacy unhandled-exception
+  # policy); preemptive thread suspension, as with the default (hybrid) a Thread.Abort by Mono's LDAP
+  # client of its reader thread while that thread ends can abort the runtime.
+  export MONO_THREADS_SUSPEND=preemptive
   cp -fL /usr/lib/mono/4.5/fastcgi-mono-server4.exe "$RUN/"
   cp -f "$ROOT/host/fastcgi-mono-server4.exe.config" "$RUN/"
   start_bg fastcgi mono "$RUN/fastcgi-mono-server4.exe" /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:$FCGI /loglevels=Standard /printlog=True

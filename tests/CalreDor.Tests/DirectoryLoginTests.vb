@@ -24,8 +24,8 @@ Public Class DirectoryLoginTests
         Assert.Equal(Before + 1, CInt(ExecSQLScalar(Failed)))
     End Sub
 
-    ' Mono's LDAP client throws on its reader thread when a connection closes; the host runs with the
-    ' legacy unhandled-exception policy (host/fastcgi-mono-server4.exe.config) so the site stays up.
+    ' Mono's LDAP client throws on its reader thread when a connection closes, then aborts it; the host
+    ' runs with the legacy unhandled-exception policy and preemptive suspension (site.sh) to stay up.
     <Fact>
     Public Sub SiteKeepsAnsweringAfterManyDirectoryLogins()
         For i As Integer = 1 To 25
