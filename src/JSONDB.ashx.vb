@@ -16,8 +16,12 @@ Public Class JSONDB
         Dim Result As Integer
         Dim Tbl As DataTable
 
-        PartSQL = NZStr(context.Request.QueryString("PartSQL"), "")
-        If Len(PartSQL) = 0 Then PartSQL = NZStr(context.Request.QueryString("Action"), "")
+        'The SQL comes from the web part's HandlerURL (tblSecWebParts), never from the request's own query string
+        Dim WPI As WebPartInfo = Nothing
+        _WebParts.TryGetValue(NZStr(context.Items("WebPartID"), ""), WPI)
+        Dim PartQS As NameValueCollection = HttpUtility.ParseQueryString(Mid(NZStr(WPI.HandlerURL, ""), InStr(NZStr(WPI.HandlerURL, ""), "?") + 1))
+        PartSQL = NZStr(PartQS("PartSQL"), "")
+        If Len(PartSQL) = 0 Then PartSQL = NZStr(PartQS("Action"), "")
         PartSQL = ProcessStrTokens(PartSQL, dyData, Nothing, Nothing)
         If Len(PartSQL) > 0 Then
             Dim Ds As DataSet

@@ -328,14 +328,14 @@ L0:
         If ExecSQLDR(SecGroupSQL, GroupData, 240, False, "") > 0 Then
             DefaultPageUrl = ""
             For Each DRow As DataRow In GroupData.Rows
-                ReturnVal &= "Target LIKE '%{" & DRow("SecGroupName") & "}%' OR "
+                ReturnVal &= "Target LIKE '%{" & Replace(DRow("SecGroupName"), "'", "''") & "}%' OR "
                 If Len(DefaultPageUrl) = 0 And Len(NZStr(DRow("DefaultStartPage"), "")) > 0 Then
                     DefaultPageUrl = GetReqAppPath() & DRow("DefaultStartPage")
                 End If
             Next DRow
         End If
         ReturnVal = "(" & ReturnVal &
-                            "Target LIKE '%{" & GetSecGroupName(GuestGroupID) & "}%'" &
+                            "Target LIKE '%{" & Replace(GetSecGroupName(GuestGroupID), "'", "''") & "}%'" &
                             IIf(Len(Username) > 0, " OR Target LIKE '%{" & Replace(Username, "'", "''") & "}%'", "") & ")"
         Return ReturnVal
     End Function

@@ -225,7 +225,7 @@ Public Class MyMenu2
             If Len(DefaultCSS) = 0 Then
                 DefaultCSS = name
             End If
-            Dim txt As String = "<DIV class='SubIcon " & DefaultCSS & "'></DIV>" & path(1)
+            Dim txt As String = "<DIV class='SubIcon " & DefaultCSS & "'></DIV>" & HttpUtility.HtmlEncode(path(1))
             If Len(TargetFrame) > 0 Then
                 Dim tarindex As Integer = InStr(TargetFrame, "|")
                 If tarindex > 0 Then
@@ -250,7 +250,7 @@ Public Class MyMenu2
             ' Leave".
             strBreadCrumb &= IIf(Len(strBreadCrumb) = 0, "", " \ ") & menus(i).Trim(New Char() {" "c})
         Next
-        Return strBreadCrumb
+        Return HttpUtility.HtmlEncode(strBreadCrumb)
     End Function
     Private Function GenTopMenu(ByVal MenuName As String, ByVal LinkURL As String, ByVal DefaultCSS As String, ByVal index As Int16) As String
         Dim retstr As String
@@ -258,7 +258,7 @@ Public Class MyMenu2
         Dim name As String = "lnk" & RemSpaces(MenuName)
         retstr = vbCrLf & "<a id=""" & name & """ href=""javascript:SelCur('" & name & "','" & LinkURL & "')"" class='link'>" & _
                  "<DIV class='linkcrvL'><DIV class='linkcrvR'><DIV class='linktxt'><DIV class='Icon " & DefaultCSS & "'></DIV>" & _
-                 "<span class=""text"">" & MenuName & "</span></DIV></DIV></DIV></a>"
+                 "<span class=""text"">" & HttpUtility.HtmlEncode(MenuName) & "</span></DIV></DIV></DIV></a>"
         Return retstr
     End Function
     Private Function RemSpaces(ByVal str As String) As String

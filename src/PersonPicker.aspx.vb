@@ -154,7 +154,7 @@ Public Class PersonPicker
                 ctLB = CType(e.Item.FindControl("lnkBtn"), LinkButton)
                 If ctLB Is Nothing = False Then
                     ctLB.ToolTip = e.Item.DataItem("Sel")
-                    ctLB.Text = e.Item.DataItem("Name")
+                    ctLB.Text = HttpUtility.HtmlEncode(e.Item.DataItem("Name"))
                 End If
 
         End Select
@@ -169,8 +169,8 @@ Public Class PersonPicker
         If e.CommandName = "SelectBoarder" Then
 
             lb = CType(e.CommandSource, LinkButton)
-            ' Returns the shown "Name (user)" text, not the bare user name.
-            Call registerReturnSelectionScript(lb.Text, CInt(DataGrid1.DataKeys(e.Item.ItemIndex)))
+            ' Returns the shown "Name (user)" text (decoded from the link's HTML), not the bare user name.
+            Call registerReturnSelectionScript(HttpUtility.HtmlDecode(lb.Text), CInt(DataGrid1.DataKeys(e.Item.ItemIndex)))
 
         End If
 

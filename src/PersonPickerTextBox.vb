@@ -250,8 +250,10 @@ L0:
     End Function
 
     Protected Overrides Sub OnLoad(ByVal e As EventArgs)
-        ' Text is only set by the picker, never typed.
-        txtPerson.ReadOnly = True
+        ' Text is only set by the picker, never typed. Read-only in the browser alone: a read-only
+        ' TextBox would drop the value that the picker posts back.
+        txtPerson.Attributes("readonly") = "readonly"
+        MyBase.OnLoad(e)
     End Sub
 
     Private Sub txtPerson_TextChanged(ByVal sender As Object, ByVal e As System.EventArgs) Handles txtPerson.TextChanged
@@ -267,6 +269,7 @@ L0:
         Else
             If Len(img.ImageUrl) = 0 Then img.ImageUrl = HttpContext.Current.Session("SkinPath") & "/images/find.gif"
         End If
+        MyBase.OnInit(e)
     End Sub
 
 End Class

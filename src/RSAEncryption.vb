@@ -8,11 +8,16 @@ Module RSAEncryption
     ''' </summary>
     Private PublicK As Keypair = Nothing
     Private PrivateK As Keypair = Nothing
+    ' Held while a key is checked and loaded, so that no thread sees a half-loaded key and only one
+    ' thread generates a new pair.
+    Private ReadOnly KeyLock As New Object
 
 #Region "Public Encryption Methods"
     Friend Function RSA_Encrypt(Data() As Byte) As Byte()
         'Uses RSA methods to encrypt the passed bytes and returns the encrypted bytes
-        If PublicK Is Nothing Then InitPublicKey()
+        SyncLock KeyLock
+            If PublicK Is Nothing Then InitPublicKey()
+        End SyncLock
         Return (RSA.Encrypt(Data, PublicK.PublicKey))
     End Function
     Friend Function RSA_Encrypt(UnicodeStr As String) As Byte()
@@ -36,7 +41,9 @@ Module RSAEncryption
     End Function
     Friend Function RSA_Decrypt(Data() As Byte) As Byte()
         'Uses RSA methods to decrypt the passed bytes and returns the decrypted bytes
-        If PrivateK Is Nothing Then InitPrivateKey()
+        SyncLock KeyLock
+            If PrivateK Is Nothing Then InitPrivateKey()
+        End SyncLock
         Return (RSA.Decrypt(Data, PrivateK.PrivateKey))
     End Function
     Friend Function RSA_Decrypt(Base64Str As String) As Byte()
@@ -104,9 +111,11 @@ Module RSAEncryption
 
 InitPubKeyErrHandler:
         ' Resetting to Nothing drops the half-filled Keypair, so the next call tries loading again
-        ' instead of keeping an empty key.
+        ' instead of keeping an empty key. The caller gets the error that stopped the loading.
+        Dim InitErr As Exception = Err.GetException()
         PublicK = Nothing
         ModuleLog("!!! InitPublicKey Err " & Err.Number & ": " & Err.Description, SeverityLvl.ErrorNotify)
+        Throw InitErr
 
     End Sub
 
@@ -156,8 +165,10 @@ InitPubKeyErrHandler:
         Exit Sub
 
 InitPrivKeyErrHandler:
+        Dim InitErr As Exception = Err.GetException()
         PrivateK = Nothing
         ModuleLog("!!! InitPrivateKey Err " & Err.Number & ": " & Err.Description, SeverityLvl.ErrorNotify)
+        Throw InitErr
 
     End Sub
 
@@ -239,10 +250,11 @@ Friend Class Keypair
                 ' user's profile.
                 cspParams.Flags = CspProviderFlags.UseMachineKeyStore
                 cspParams.KeyContainerName = ContainerName
-                Dim rsaProvider As New RSACryptoServiceProvider(cspParams)
-                rsaProvider.FromXmlString(xmlString)
-                ' Keeps the imported key in the container after this provider object goes away.
-                rsaProvider.PersistKeyInCsp = True
+                Using rsaProvider As New RSACryptoServiceProvider(cspParams)
+                    rsaProvider.FromXmlString(xmlString)
+                    ' Keeps the imported key in the container after this provider object goes away.
+                    rsaProvider.PersistKeyInCsp = True
+                End Using
             Catch ex As Exception
                 Throw (New Exception("Keypair.SetKeyFromContainer():" & ex.Message, ex))
             End Try
@@ -260,11 +272,12 @@ Friend Class Keypair
             Dim kp As Keypair
             ' Opening a named container that does not exist creates it with a new key, so an
             ' unknown name returns a freshly generated pair rather than failing.
-            Dim rsa As RSACryptoServiceProvider = New RSACryptoServiceProvider(cspParams)
-            kp = New Keypair
-            kp.PrivateKey = rsa.ToXmlString(True)
-            kp.PublicKey = rsa.ToXmlString(False)
-            Return kp
+            Using rsa As RSACryptoServiceProvider = New RSACryptoServiceProvider(cspParams)
+                kp = New Keypair
+                kp.PrivateKey = rsa.ToXmlString(True)
+                kp.PublicKey = rsa.ToXmlString(False)
+                Return kp
+            End Using
         Catch ex As Exception
             Throw (New Exception("Keypair.GetKeyFromContainer():" & ex.Message, ex))
         End Try

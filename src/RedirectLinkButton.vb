@@ -154,7 +154,8 @@ Public Class RedirectLinkButton
             If ViewState("FullURL") Is Nothing Then
                 Try
                     If System.Text.RegularExpressions.Regex.IsMatch(URL, "https?\:\/\/", System.Text.RegularExpressions.RegexOptions.IgnoreCase + System.Text.RegularExpressions.RegexOptions.Singleline) Then
-                        ViewState("FullURL") = Replace(Me.ResolveUrl(URL), GetReqAppPath(), "", 1, 1, vbTextCompare)
+                        ' Scheme and host are dropped, so the path is checked and linked like any other.
+                        ViewState("FullURL") = Replace(Me.ResolveUrl(System.Text.RegularExpressions.Regex.Replace(URL, "^https?\:\/\/[^/]*", "", System.Text.RegularExpressions.RegexOptions.IgnoreCase)), GetReqAppPath(), "", 1, 1, vbTextCompare)
                     ElseIf Left(URL, 1) = "/" Then
                         ViewState("FullURL") = Replace(URL, GetReqAppPath(), "", 1, 1, vbTextCompare)
                     ElseIf Left(URL, 1) = "~" Then
@@ -230,6 +231,7 @@ Public Class RedirectLinkButton
     Protected Overrides Sub OnInit(ByVal e As EventArgs)
 
         SetAccessibility()
+        MyBase.OnInit(e)
 
     End Sub
 

@@ -19,6 +19,8 @@ Public Class SecEditAbility
 
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         ' Put user code to initialize the page here
+        ' Cleared first, so that the messages LoadData sets below and those of the control handlers are kept.
+        lblError.Text = ""
         If Not IsPostBack Then
             If SaveReferrer(ViewState) Then btnCancel.Text = "Back" Else btnCancel.Text = "Close"
 
@@ -55,8 +57,6 @@ Public Class SecEditAbility
             'add highlight event if page got recycled because scroll memory does not take care of this if the page was loaded fresh
             MainP.HighlightRowOnHover(dgURLs, False, 0)
         End If
-        ' Load runs before the control handlers, so messages they set are not cleared.
-        lblError.Text = ""
     End Sub
 
     Private Sub ResetScrollMem()
@@ -71,7 +71,7 @@ Public Class SecEditAbility
             ' RIGHT OUTER join keeps every URL and unlinked ones come back with a NULL ModuleName.
             tDGP.strFrom = "tblSecModuleAbilities MA " & IIf(ViewState("ShowAll") = 1, "RIGHT OUTER", "INNER") & " JOIN tblSecGroupPermissions GP ON MA.RelativeURL = GP.RelativeURL AND MA.ModuleName = " & SQLQuotes(txtModule.Text, DBType.DBStringN) & " AND MA.Ability = " & SQLQuotes(txtAbility.Text, DBType.DBStringN)
             ' The filter is a prefix match, so "abc" finds every URL starting with "abc".
-            tDGP.strWhere = "SecGroupID = -1" & IIf(Len(ViewState("Filter")) > 0, " AND GP.RelativeURL LIKE " & SQLQuotes(txtFilter.Text & "%", DBType.DBStringN), "")
+            tDGP.strWhere = "SecGroupID = -1" & IIf(Len(ViewState("Filter")) > 0, " AND GP.RelativeURL LIKE " & SQLQuotes(ViewState("Filter") & "%", DBType.DBStringN), "")
             tDGP.strKeyField = "GP.RelativeURL"
             tDGP.strOrderBy = "GP.RelativeURL"
 

@@ -84,12 +84,13 @@ Public Class SecEditUser
     End Sub
 
     Private Sub LoadInitialData(Optional ByVal LoginID As Integer = 0)
-        ' Any error stops loading with no message, leaving the form only partly filled.
+        ' Any error stops loading with a message, and Save stays off until the data loads in full.
         On Error GoTo LoadInitialDataERR
 
         Dim SQL As String = ""
         Dim dt As DataTable = Nothing
 
+        btnUpdate.Enabled = False
         ViewState("UserName") = ""
 
         lstSecGroups.Items.Clear()
@@ -119,7 +120,7 @@ Public Class SecEditUser
                 txtUserName.Text = CStr(dt.Rows(0).Item("UserName"))
                 lblFailedLogins.Text = NZStr(dt.Rows(0).Item("FailedLogins"), "")
                 txtMaxFailedLogins.Text = NZStr(dt.Rows(0).Item("MaxFailedLogins"), "")
-                txtDisplayName.Text = CStr(dt.Rows(0).Item("DispName"))
+                txtDisplayName.Text = NZStr(dt.Rows(0).Item("DispName"), "")
                 cmbStatus.SelectedValue = CStr(dt.Rows(0).Item("Status"))
                 ' The length must be over 1 so that at least one character of number follows the
                 ' type.
@@ -158,9 +159,11 @@ Public Class SecEditUser
             Next
         End If
 
+        btnUpdate.Enabled = True
 LoadInitialDataEND:
         Exit Sub
 LoadInitialDataERR:
+        lblErrMsg.Text = "The user could not be loaded: " & HttpUtility.HtmlEncode(Err.Description)
     End Sub
 
     Private Sub AddToList(ByVal SecGroupName As String, ByVal SecGroupID As Integer)

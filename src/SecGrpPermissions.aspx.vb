@@ -45,25 +45,31 @@ Partial Public Class SecGroupPermissions
             End If
             If Len(Request.QueryString("VIEW")) > 0 Then rbView.SelectedValue = Request.QueryString("VIEW")
 
-            If Len(Request.QueryString("R_LID")) > 0 And IsNumeric(Request.QueryString("R_LID")) Then
-                RemoveUserFrGroup(Request.QueryString("R_LID"), ViewState("SecGrpID"))
+            'The action links carry the session's token (TK): an action runs only with the current token and then
+            'issues a new one, so neither a link made elsewhere nor a reload of an action's page runs it again
+            If Len(NZStr(Session("SecGrpTK"), "")) = 0 Then Session("SecGrpTK") = Guid.NewGuid.ToString("N")
+            If NZStr(Request.QueryString("TK"), "") = Session("SecGrpTK") Then
+                Session("SecGrpTK") = Guid.NewGuid.ToString("N")
+                If Len(Request.QueryString("R_LID")) > 0 And IsNumeric(Request.QueryString("R_LID")) Then
+                    RemoveUserFrGroup(Request.QueryString("R_LID"), ViewState("SecGrpID"))
+                End If
+                If Len(Request.QueryString("A_LID")) > 0 And IsNumeric(Request.QueryString("A_LID")) Then
+                    AddUserToGroup(Request.QueryString("A_LID"), ViewState("SecGrpID"))
+                End If
+                If Len(Replace(Replace(Request.QueryString("R_URL"), "?", "&"), "&", "?", 1, 1)) > 0 Then
+                    RemoveResourceFrGroup(ViewState("SecGrpID"), Replace(Replace(Request.QueryString("R_URL"), "?", "&"), "&", "?", 1, 1))
+                End If
+                If Len(Request.QueryString("R_M")) > 0 And Len(Request.QueryString("R_A")) > 0 Then
+                    RemoveGroupModuleAbility(Request.QueryString("R_M"), Request.QueryString("R_A"), ViewState("SecGrpID"))
+                End If
+                If Len(Request.QueryString("A_M")) > 0 And Len(Request.QueryString("A_A")) > 0 Then
+                    AddGroupModuleAbility(Request.QueryString("A_M"), Request.QueryString("A_A"), ViewState("SecGrpID"))
+                End If
+                If Len(Request.QueryString("MARESET")) > 0 Then ResetGroupUrl(ViewState("SecGrpID"))
+                If Len(Request.QueryString("MAUPDATE")) > 0 Then UpdateGroupUrl(ViewState("SecGrpID"))
+                If Len(Request.QueryString("SYNCH")) > 0 Then UpdateSecDB("", True)
+                If Len(Request.QueryString("REMOVE")) > 0 Then RemoveDeadLinks()
             End If
-            If Len(Request.QueryString("A_LID")) > 0 And IsNumeric(Request.QueryString("A_LID")) Then
-                AddUserToGroup(Request.QueryString("A_LID"), ViewState("SecGrpID"))
-            End If
-            If Len(Replace(Replace(Request.QueryString("R_URL"), "?", "&"), "&", "?", 1, 1)) > 0 Then
-                RemoveResourceFrGroup(ViewState("SecGrpID"), Replace(Replace(Request.QueryString("R_URL"), "?", "&"), "&", "?", 1, 1))
-            End If
-            If Len(Request.QueryString("R_M")) > 0 And Len(Request.QueryString("R_A")) > 0 Then
-                RemoveGroupModuleAbility(Request.QueryString("R_M"), Request.QueryString("R_A"), ViewState("SecGrpID"))
-            End If
-            If Len(Request.QueryString("A_M")) > 0 And Len(Request.QueryString("A_A")) > 0 Then
-                AddGroupModuleAbility(Request.QueryString("A_M"), Request.QueryString("A_A"), ViewState("SecGrpID"))
-            End If
-            If Len(Request.QueryString("MARESET")) > 0 Then ResetGroupUrl(ViewState("SecGrpID"))
-            If Len(Request.QueryString("MAUPDATE")) > 0 Then UpdateGroupUrl(ViewState("SecGrpID"))
-            If Len(Request.QueryString("SYNCH")) > 0 Then UpdateSecDB("", True)
-            If Len(Request.QueryString("REMOVE")) > 0 Then RemoveDeadLinks()
 
             GenSubGrid()
         Else
@@ -114,7 +120,7 @@ Partial Public Class SecGroupPermissions
             Case "AA", "GA"   'Assign Ability / Group Ability
                 strGroup = "SELECT G.SecGroupID, G.SecGroupName, COUNT(GAW.ModuleName) AS GrpCnt FROM tblSecGroups G LEFT OUTER JOIN tblSecGroupAbilityWizard GAW ON G.SecGroupID = GAW.SecGroupID GROUP BY G.SecGroupID, G.SecGroupName ORDER BY G.SecGroupName"
         End Select
-        lblGroup.Text = GetSecGroupName(ViewState("SecGrpID"))
+        lblGroup.Text = HttpUtility.HtmlEncode(GetSecGroupName(ViewState("SecGrpID")))
 
         AddColumn("Groups", "", tbl)
         AddColumn("Cmd", "", tbl)
@@ -139,7 +145,7 @@ Partial Public Class SecGroupPermissions
         Dim rowM As DataRow
 
         rowM = tbl.NewRow
-        rowM(0) = "<IMG SRC='../images/groups.gif'><A HREF='SecGrpPermissions.aspx?GID=" & SecGroupID & "&VIEW=" & rbView.SelectedValue & "'>" & SecGroupName & " (" & SGPCnt & ")</A>"
+        rowM(0) = "<IMG SRC='../images/groups.gif'><A HREF='SecGrpPermissions.aspx?GID=" & SecGroupID & "&VIEW=" & rbView.SelectedValue & "'>" & HttpUtility.HtmlEncode(SecGroupName) & " (" & SGPCnt & ")</A>"
         rowM(1) = "<A HREF='SecEditGroup.aspx?GID=" & SecGroupID & "&VIEW=" & rbView.SelectedValue & "'>Edit</A>"
         tbl.Rows.Add(rowM)
         rowM = Nothing
@@ -155,8 +161,8 @@ Partial Public Class SecGroupPermissions
 
         row = tbl.NewRow
         row(0) = "SPANALL<IMG SRC='../images/plus.gif'><A HREF='SecEditAbility.aspx?GID=" & ViewState("SecGrpID") & "&VIEW=" & rbView.SelectedValue & "'>Add Module Ability</A>" & _
-        " <IMG SRC='../images/synchfiles.gif'><A HREF='SecGrpPermissions.aspx?MARESET=Y&GID=" & ViewState("SecGrpID") & "&VIEW=" & rbView.SelectedValue & "'>Reset Group URL</A>" & _
-        " <IMG SRC='../images/synchfiles.gif'><A HREF='SecGrpPermissions.aspx?MAUPDATE=Y&GID=" & ViewState("SecGrpID") & "&VIEW=" & rbView.SelectedValue & "'>Update Group URL</A>"
+        " <IMG SRC='../images/synchfiles.gif'><A HREF='SecGrpPermissions.aspx?MARESET=Y&GID=" & ViewState("SecGrpID") & "&VIEW=" & rbView.SelectedValue & "&TK=" & Session("SecGrpTK") & "'>Reset Group URL</A>" & _
+        " <IMG SRC='../images/synchfiles.gif'><A HREF='SecGrpPermissions.aspx?MAUPDATE=Y&GID=" & ViewState("SecGrpID") & "&VIEW=" & rbView.SelectedValue & "&TK=" & Session("SecGrpTK") & "'>Update Group URL</A>"
         tbl.Rows.Add(row)
         row = Nothing
 
@@ -225,7 +231,7 @@ Partial Public Class SecGroupPermissions
 
     End Sub
     Private Sub AddModuleAbilityRow(ByVal SecGroupID As String, ByVal ModuleName As String, ByVal Ability As String, ByRef tbl As DataTable)
-        Dim suffix As String = "&GID=" & ViewState("SecGrpID") & "&VIEW=" & rbView.SelectedValue & "&PGN=" & cmbPage.SelectedValue
+        Dim suffix As String = "&GID=" & ViewState("SecGrpID") & "&VIEW=" & rbView.SelectedValue & "&PGN=" & cmbPage.SelectedValue & "&TK=" & Session("SecGrpTK")
         Dim row As DataRow
         Dim strModuleName As String
         row = tbl.NewRow
@@ -235,14 +241,14 @@ Partial Public Class SecGroupPermissions
             ViewState("LastModuleName") = ModuleName
             strModuleName = ModuleName
         End If
-        row(0) = strModuleName
-        row(1) = Ability
+        row(0) = HttpUtility.HtmlEncode(strModuleName)
+        row(1) = HttpUtility.HtmlEncode(Ability)
         If Len(SecGroupID) > 0 Then
-            row(2) = "<A HREF='SecGrpPermissions.aspx?R_M=" & ModuleName & "&R_A=" & Ability & suffix & "' onclick='this.href=this.href+""&SM=""+document.getElementById(""hScrollMem"").value;'>Remove fr Group</A>" &
-                " / <A HREF='SecEditAbility.aspx?M=" & ModuleName & "&A=" & Ability & suffix & "&S=0' onclick='this.href=this.href+""&SM=""+document.getElementById(""hScrollMem"").value;'>Edit</A>"
+            row(2) = "<A HREF='SecGrpPermissions.aspx?R_M=" & HttpUtility.UrlEncode(ModuleName) & "&R_A=" & HttpUtility.UrlEncode(Ability) & suffix & "' onclick='this.href=this.href+""&SM=""+document.getElementById(""hScrollMem"").value;'>Remove fr Group</A>" &
+                " / <A HREF='SecEditAbility.aspx?M=" & HttpUtility.UrlEncode(ModuleName) & "&A=" & HttpUtility.UrlEncode(Ability) & suffix & "&S=0' onclick='this.href=this.href+""&SM=""+document.getElementById(""hScrollMem"").value;'>Edit</A>"
         Else
-            row(2) = "<A HREF='SecGrpPermissions.aspx?A_M=" & ModuleName & "&A_A=" & Ability & suffix & "' onclick='this.href=this.href+""&SM=""+document.getElementById(""hScrollMem"").value;'>Add to Group</A>" &
-                " / <A HREF='SecEditAbility.aspx?M=" & ModuleName & "&A=" & Ability & suffix & "&S=0' onclick='this.href=this.href+""&SM=""+document.getElementById(""hScrollMem"").value;'>Edit</A>"
+            row(2) = "<A HREF='SecGrpPermissions.aspx?A_M=" & HttpUtility.UrlEncode(ModuleName) & "&A_A=" & HttpUtility.UrlEncode(Ability) & suffix & "' onclick='this.href=this.href+""&SM=""+document.getElementById(""hScrollMem"").value;'>Add to Group</A>" &
+                " / <A HREF='SecEditAbility.aspx?M=" & HttpUtility.UrlEncode(ModuleName) & "&A=" & HttpUtility.UrlEncode(Ability) & suffix & "&S=0' onclick='this.href=this.href+""&SM=""+document.getElementById(""hScrollMem"").value;'>Edit</A>"
         End If
         tbl.Rows.Add(row)
         row = Nothing
@@ -258,8 +264,8 @@ Partial Public Class SecGroupPermissions
 
         row = tbl.NewRow
         row(0) = "SPANALL<IMG SRC='../images/plus.gif'><A HREF='SecEditResGroup.aspx?BAK=R&GID=" & ViewState("SecGrpID") & "&VIEW=" & rbView.SelectedValue & "'>Add Custom Resource</A>" & _
-        " <IMG SRC='../images/synchfiles.gif'><A HREF='SecGrpPermissions.aspx?SYNCH=Y&GID=" & ViewState("SecGrpID") & "&VIEW=" & rbView.SelectedValue & "'>Resync Application Files</A>" & _
-        " <IMG SRC='../images/dellink.gif'><A HREF='SecGrpPermissions.aspx?REMOVE=Y&GID=" & ViewState("SecGrpID") & "&VIEW=" & rbView.SelectedValue & "'>Remove Dead Links</A>"
+        " <IMG SRC='../images/synchfiles.gif'><A HREF='SecGrpPermissions.aspx?SYNCH=Y&GID=" & ViewState("SecGrpID") & "&VIEW=" & rbView.SelectedValue & "&TK=" & Session("SecGrpTK") & "'>Resync Application Files</A>" & _
+        " <IMG SRC='../images/dellink.gif'><A HREF='SecGrpPermissions.aspx?REMOVE=Y&GID=" & ViewState("SecGrpID") & "&VIEW=" & rbView.SelectedValue & "&TK=" & Session("SecGrpTK") & "'>Remove Dead Links</A>"
         tbl.Rows.Add(row)
         row = Nothing
 
@@ -326,15 +332,15 @@ Partial Public Class SecGroupPermissions
 
     End Sub
     Private Sub AddResourceRow(ByVal SecGroupID As String, ByVal RelURL As String, ByVal MenuName As String, ByVal DeadLink As String, ByRef tbl As DataTable)
-        Dim suffix As String = "&GID=" & ViewState("SecGrpID") & "&VIEW=" & rbView.SelectedValue & "&PGN=" & cmbPage.SelectedValue
+        Dim suffix As String = "&GID=" & ViewState("SecGrpID") & "&VIEW=" & rbView.SelectedValue & "&PGN=" & cmbPage.SelectedValue & "&TK=" & Session("SecGrpTK")
         Dim row As DataRow
         row = tbl.NewRow
         If InStr(Microsoft.VisualBasic.Right(RelURL, 3), "*.*") > 0 Then
-            row(0) = "<IMG SRC='../images/folder.gif'>" & RelURL & IIf(StrComp(DeadLink, "T", vbTextCompare) = 0, " <B>(dead)</B>", "")
+            row(0) = "<IMG SRC='../images/folder.gif'>" & HttpUtility.HtmlEncode(RelURL) & IIf(StrComp(DeadLink, "T", vbTextCompare) = 0, " <B>(dead)</B>", "")
         Else
-            row(0) = "<IMG SRC='../images/fileaspx.gif'>" & RelURL & IIf(StrComp(DeadLink, "T", vbTextCompare) = 0, " <B>(dead)</B>", "")
+            row(0) = "<IMG SRC='../images/fileaspx.gif'>" & HttpUtility.HtmlEncode(RelURL) & IIf(StrComp(DeadLink, "T", vbTextCompare) = 0, " <B>(dead)</B>", "")
         End If
-        row(1) = MenuName
+        row(1) = HttpUtility.HtmlEncode(MenuName)
         If Len(SecGroupID) > 0 Then
             row(2) = "<span" & IIf(NZInt(SecGroupID, 0) = -1, " style=""display:none""", "") & "><A HREF='SecGrpPermissions.aspx?R_URL=" & Replace(RelURL, "&", "?") & suffix & "' onclick='this.href=this.href+""&SM=""+document.getElementById(""hScrollMem"").value;'>Remove fr Group</A> " &
                 "/ </span><A HREF='SecEditResGroup.aspx?BAK=R&RES=" & Replace(RelURL, "&", "?") & suffix & "' onclick='this.href=this.href+""&SM=""+document.getElementById(""hScrollMem"").value;'>Edit</A>"
@@ -420,12 +426,12 @@ Partial Public Class SecGroupPermissions
     End Sub
     Private Sub AddUserRow(ByVal SecGroupID As String, ByVal LoginID As Integer, ByVal UserName As String, _
                 ByVal DispName As String, ByVal Status As String, ByRef tbl As DataTable)
-        Dim suffix As String = "&GID=" & ViewState("SecGrpID") & "&VIEW=" & rbView.SelectedValue & "&PGN=" & cmbPage.SelectedValue
+        Dim suffix As String = "&GID=" & ViewState("SecGrpID") & "&VIEW=" & rbView.SelectedValue & "&PGN=" & cmbPage.SelectedValue & "&TK=" & Session("SecGrpTK")
         Dim row As DataRow
 
         row = tbl.NewRow
-        row(0) = UserName
-        row(1) = DispName
+        row(0) = HttpUtility.HtmlEncode(UserName)
+        row(1) = HttpUtility.HtmlEncode(DispName)
         row(2) = Status
         If Len(SecGroupID) > 0 Then
             row(3) = "<A HREF='SecGrpPermissions.aspx?R_LID=" & LoginID & suffix & "' onclick='this.href=this.href+""&SM=""+document.getElementById(""hScrollMem"").value;'>Remove fr Group</A>" & _

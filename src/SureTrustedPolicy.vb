@@ -5,6 +5,7 @@ Public Class SureTrustedPolicy
     Implements ICertificatePolicy
 
     Public Function CheckValidationResult(ByVal srvPoint As ServicePoint, ByVal cert As X509Certificate, ByVal request As WebRequest, ByVal problem As Integer) As Boolean Implements ICertificatePolicy.CheckValidationResult
-        Return True
+        'Only a certificate with no problem (0) is accepted
+        Return problem = 0
     End Function
 End Class

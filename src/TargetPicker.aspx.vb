@@ -59,8 +59,8 @@ Public Class TargetPicker
                 ' The opener field is looked up by name inside forms[0]. The encoded and quoted
                 ' "tid" value is used as the index.
                 JSCode += "document.getElementById('" & txtTarget.ClientID & "').value = window.opener.document.forms[0][" & HttpUtility.JavaScriptStringEncode(Request.QueryString("tid"), True) & "].value;"
-                ' Posting back against the page itself leaves the event source empty. Only that
-                ' path reaches the "Refresh" case.
+                ' Posts back against the page itself (event source "__Page"), which reaches the
+                ' "Refresh" case below.
                 JSCode += ClientScript.GetPostBackEventReference(Me, "Refresh")
                 JSCode += "</script>"
                 ClientScript.RegisterStartupScript(Me.GetType(), "startup", JSCode)
@@ -234,7 +234,7 @@ Public Class TargetPicker
                 chk = CType(e.Item.FindControl("chk"), CheckBox)
 
                 If Not chk Is Nothing Then
-                    chk.Text = e.Item.DataItem("Name")
+                    chk.Text = HttpUtility.HtmlEncode(e.Item.DataItem("Name"))
                     chk.ToolTip = e.Item.DataItem("Sel")
 
                     ' Matching the braces too stops a name from matching inside a longer name.

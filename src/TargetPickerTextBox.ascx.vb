@@ -239,6 +239,7 @@ Public Class TargetPickerTextBox
     Protected Overrides Sub OnLoad(ByVal e As System.EventArgs)
         'Nope we need multiline... sorry!
         txtTarget.TextMode = TextBoxMode.MultiLine
+        MyBase.OnLoad(e)
     End Sub
 
     ''' <summary>
@@ -264,6 +265,7 @@ Public Class TargetPickerTextBox
             'We are within a web request
             If Len(img.ImageUrl) = 0 Then img.ImageUrl = HttpContext.Current.Session("SkinPath") & "/images/find.gif"
         End If
+        MyBase.OnInit(e)
     End Sub
 
 End Class

@@ -57,7 +57,9 @@ L0:
         On Error GoTo L0
         Return Transform(input, m_des.CreateEncryptor(m_key, m_iv))
 L0:
+        Dim Ex As Exception = Err.GetException()
         ModuleLog("cTripleDES.Encrypt Err " & Err.Number & ": " & Err.Description, SeverityLvl.ErrorNotify, False, False)
+        Throw Ex
     End Function
 
     ''' <summary>
@@ -70,7 +72,9 @@ L0:
         On Error GoTo L0
         Return Transform(input, m_des.CreateDecryptor(m_key, m_iv))
 L0:
+        Dim Ex As Exception = Err.GetException()
         ModuleLog("cTripleDES.Decrypt Err " & Err.Number & ": " & Err.Description, SeverityLvl.ErrorNotify, False, False)
+        Throw Ex
     End Function
 
     Public Function EncryptToB64(ByVal text As String) As String
@@ -119,7 +123,9 @@ L0:
         ' hand back the encrypted buffer
         Return result
 L0:
+        Dim Ex As Exception = Err.GetException()
         ModuleLog("cTripleDES.Transform Err " & Err.Number & ": " & Err.Description, SeverityLvl.ErrorNotify, False, False)
+        Throw Ex
     End Function
 
     ''' <summary>

@@ -62,12 +62,13 @@ L0:     Return ""
     End Function
 
     Private Function _GetRndAlphabet() As String
-        Dim rndgen As New Random
+        Static rndgen As New Random
         Dim alphbt As String = "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ"
-        Return alphbt.Chars(rndgen.Next(0, alphbt.Length - 1))
+        Return alphbt.Chars(rndgen.Next(0, alphbt.Length))
     End Function
 
     Friend Function SimpleDecrypt_URLSafe(ByVal Data As String, ByVal Passphrase As String) As String
+        On Error GoTo L0
         Dim strTmpD2, strTmpD1 As String
         Dim b As Integer = InStr(Data, "|")
         Dim ppref As String = Left(Data, b - 1)
@@ -86,7 +87,7 @@ L0:     Return ""
             'Does not expire
             Return rtn
         End If
-        Return ""
+L0:     Return ""
     End Function
 
     Private Function MakeURLSafe(ByVal Base64 As String) As String

@@ -142,6 +142,7 @@ Friend Class clsLDAP
         Dim Screenname As String
         Dim Success As Boolean = False
         Dim searcher As DirectorySearcher = Nothing
+        Dim Results As SearchResultCollection = Nothing
         Screenname = CStr(IIf(Len(Domain) > 0, Domain & "\", "") & Username)
         If (InStr(Username, "\") > 0) OrElse (InStr(Username, "@") > 0) Then
             Screenname = Username
@@ -178,7 +179,8 @@ Friend Class clsLDAP
 
                 ' An empty result makes the index throw, and the Catch turns that into an
                 ' authentication error.
-                Dim Result As SearchResult = searcher.FindAll()(0)
+                Results = searcher.FindAll()
+                Dim Result As SearchResult = Results(0)
                 If Result IsNot Nothing Then
                     Success = True
                     _Path = Path 'SAVE FOR LATER
@@ -200,6 +202,7 @@ Friend Class clsLDAP
             If ex.InnerException IsNot Nothing Then ErrMsg = ErrMsg & "InnerException ErrMsg:" & ex.InnerException.Message & vbNewLine
             Throw New Exception("Error authenticating user: " & ErrMsg)
         Finally
+            If Results IsNot Nothing Then Results.Dispose()
             If searcher IsNot Nothing Then
                 searcher.Dispose()
                 searcher = Nothing
@@ -225,8 +228,8 @@ Friend Class clsLDAP
         Try
             searcher = New DirectorySearcher(entry)
             searcher.CacheResults = False
-            ' Matches on cn, so the user is found only where cn equals the login name.
-            searcher.Filter = "(cn=" & EscapeLdapFilterValue(_Username) & ")"
+            ' Matches on the login name (SAMAccountName), as Authenticate and GetGroups do.
+            searcher.Filter = "(SAMAccountName=" & EscapeLdapFilterValue(_Username) & ")"
             Dim Result As SearchResult = searcher.FindOne
             dt.Columns.Add("Fieldname")
             dt.Columns.Add("Fieldvalue")
@@ -273,6 +276,7 @@ Friend Class clsLDAP
         End If
         Dim searcher As New DirectorySearcher
         Dim dt As New DataTable
+        Dim Results As SearchResultCollection = Nothing
         Try
             searcher = New DirectorySearcher(entry)
             searcher.CacheResults = False
@@ -280,7 +284,8 @@ Friend Class clsLDAP
             searcher.PropertiesToLoad.Clear()
             searcher.PropertiesToLoad.Add("memberOf")
 
-            Dim result As SearchResult = searcher.FindAll()(0)
+            Results = searcher.FindAll()
+            Dim result As SearchResult = Results(0)
             Dim x As Integer = result.Properties("memberOf").Count() 'Count how many groups
             Dim groupName As String = String.Empty
             dt.Columns.Add("GroupName")
@@ -290,7 +295,9 @@ Friend Class clsLDAP
             ' memberOf does not include the primary group, so it is looked up separately. Any
             ' failure just leaves it out.
             Try
-                PrimaryGroupName = GetUserPrimaryGroup(entry)
+                Using UserEntry As DirectoryEntry = result.GetDirectoryEntry()
+                    PrimaryGroupName = GetUserPrimaryGroup(UserEntry)
+                End Using
             Catch ex As Exception
                 PrimaryGroupName = ""
             End Try
@@ -329,6 +336,7 @@ Friend Class clsLDAP
             If ex.InnerException IsNot Nothing Then ErrMsg = ErrMsg & "InnerException ErrMsg:" & ex.InnerException.Message & vbNewLine
             Throw New Exception("Error getting user groups: " & ErrMsg)
         Finally
+            If Results IsNot Nothing Then Results.Dispose()
             searcher.Dispose()
             searcher = Nothing
         End Try
@@ -373,13 +381,15 @@ L0:
             primaryGroupID = primaryGroupID \ 256
         Next
 
-        Dim searcher As New DirectorySearcher()
-        searcher.Filter = "(&(objectCategory=Group)(objectSID=" & groupSID.ToString() & "))"
-        searcher.PropertiesToLoad.Add("distinguishedName")
+        ' Searched through the authenticated binding, as the other searches are.
+        Using searcher As New DirectorySearcher(entry)
+            searcher.Filter = "(&(objectCategory=Group)(objectSID=" & groupSID.ToString() & "))"
+            searcher.PropertiesToLoad.Add("distinguishedName")
 
-        ' FindOne returns Nothing when no group matches, and reading it then throws. GetGroups
-        ' catches that.
-        Return CStr(searcher.FindOne().Properties("distinguishedName")(0))
+            ' FindOne returns Nothing when no group matches, and reading it then throws. GetGroups
+            ' catches that.
+            Return CStr(searcher.FindOne().Properties("distinguishedName")(0))
+        End Using
 
     End Function
 End Class

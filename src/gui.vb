@@ -238,8 +238,8 @@ Public Class RedirectButton
             If Me.ViewState("FullURL") Is Nothing Then
                 Try
                     If Regex.IsMatch(Me.URL, "https?\:\/\/", _
-                       RegexOptions.IgnoreCase Or RegexOptions.Singleline) Or Left(Me.URL, 1) = "/" Then 'Complete URL
-                        Me.ViewState("FullURL") = Replace(ResolveUrl(Me.URL), Main.GetReqAppPath, "", 1, 1, CompareMethod.Text)
+                       RegexOptions.IgnoreCase Or RegexOptions.Singleline) Or Left(Me.URL, 1) = "/" Then 'Complete URL (scheme and host dropped)
+                        Me.ViewState("FullURL") = Replace(ResolveUrl(Regex.Replace(Me.URL, "^https?\:\/\/[^/]*", "", RegexOptions.IgnoreCase)), Main.GetReqAppPath, "", 1, 1, CompareMethod.Text)
                     ElseIf Left(Me.URL, 1) = "/" Then 'Already full URL (must remove app path)
                         Me.ViewState("FullURL") = Replace(Me.URL, Main.GetReqAppPath, "", 1, 1, CompareMethod.Text)
                     ElseIf Left(Me.URL, 1) = "~" Then 'Replace with app path
@@ -308,6 +308,7 @@ Public Class RedirectButton
     Protected Overrides Sub OnInit(e As EventArgs)
         ' Access is worked out at init so Visible is settled before render.
         Me.SetAccessibility()
+        MyBase.OnInit(e)
     End Sub
     Private Sub SetAccessibility()
         On Error Resume Next

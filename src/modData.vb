@@ -285,9 +285,12 @@ L0:
 	''' </summary>
 	Friend Function GetAllDataSQL() As String
 		If Len(strOrderBy) = 0 Then strOrderBy = strKeyField
-		Dim strSQL As String = "SELECT " & strFields & " FROM " & strFrom & CStr(IIf(Len(strWhere) > 0, " WHERE " & strWhere, "")) & CStr(IIf(Len(strGroupBy) > 0, " GROUP BY " & strGroupBy, "")) & " ORDER BY " & strOrderBy
+		Dim strSQL As String = "SELECT " & strFields & " FROM " & strFrom & CStr(IIf(Len(strWhere) > 0, " WHERE " & strWhere, "")) & CStr(IIf(Len(strGroupBy) > 0, " GROUP BY " & strGroupBy, ""))
+		' A derived table takes no ORDER BY of its own, so the inner query is ordered only when it stands alone.
 		If Len(strOriAlias) > 0 And Len(strExtJoin) > 0 Then
 			strSQL = "SELECT " & strOriAlias & ".*" & CStr(IIf(Len(strExtFields) > 0, ", " & strExtFields, "")) & " FROM (" & strSQL & ") " & strOriAlias & " " & strExtJoin & CStr(IIf(Len(strExtWhere) > 0, " WHERE " & strExtWhere, "")) & CStr(IIf(Len(strExtOrderBy) > 0, " ORDER BY " & strExtOrderBy, ""))
+		Else
+			strSQL &= " ORDER BY " & strOrderBy
 		End If
 		Return strSQL
 	End Function
@@ -314,6 +317,7 @@ L0:
 		Else
 			' Don't show paging panel, and show lblNoRecords if there's something there.
 			If Len(lblNR.Text) <= 0 Then lblNR.Text = "No records found.<br />"
+			cmbPage.Items.Clear()
 			lblNR.Visible = True
 			PC.Visible = False
 		End If

@@ -41,6 +41,8 @@ Module modJSON
         System.Web.HttpContext.Current.Response.AppendHeader("charset", "UTF-8")
         System.Web.HttpContext.Current.Response.Write(JSONStr)
         If ClearContentAndEnd Then
+            ' The thread abort that ends the response is no serialization error: it passes the handler.
+            On Error GoTo 0
             System.Web.HttpContext.Current.Response.End()
         End If
         Exit Sub
@@ -88,6 +90,8 @@ ErrorHandlerModuleFunction:
         System.Web.HttpContext.Current.Response.AppendHeader("charset", "UTF-8")
         System.Web.HttpContext.Current.Response.Write(JSONStr)
         If ClearContentAndEnd Then
+            ' The thread abort that ends the response is no serialization error: it passes the handler.
+            On Error GoTo 0
             System.Web.HttpContext.Current.Response.End()
         End If
         Exit Sub
@@ -368,7 +372,8 @@ ErrorHandler:
         'Here we store the data in array
         Req.InputStream.Read(arrByte, 0, DataLen)
         Dim DataString As String = System.Text.Encoding.UTF8.GetString(arrByte)
-        Return System.Web.HttpUtility.ParseQueryString(System.Web.HttpUtility.UrlDecode(DataString))
+        ' ParseQueryString decodes each value itself; decoding the body first would split values at an encoded & or =.
+        Return System.Web.HttpUtility.ParseQueryString(DataString)
 ErrorHandler:
         Return New System.Collections.Specialized.NameValueCollection
     End Function

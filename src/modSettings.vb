@@ -34,10 +34,10 @@ Module modSettings
     End Sub
 
     Friend Function GetCookieSetting(ModuleName As String, Key As String, Optional DefaultIfBlank As String = "") As String
-        ' The default is returned only when the whole cookie is absent, not when just the key is.
+        ' The default is returned when the cookie or just the key is absent.
         If HttpContext.Current.Request.Cookies(ModuleName) IsNot Nothing Then
             Dim oCook As HttpCookie = HttpContext.Current.Request.Cookies(ModuleName)
-            Return NZStr(oCook(Key), "")
+            Return NZStr(oCook(Key), DefaultIfBlank)
         Else
             Return DefaultIfBlank
         End If

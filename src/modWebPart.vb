@@ -247,7 +247,7 @@ Module modWebPart
                     ElseIf _ParseProperty(Data, Str2, St) Then
                         Str = Str & St & Mid(SStr, I + 2) ' add the variable in and continue with rest of string
                     ElseIf HasProperty(Data, "FNData") AndAlso _ParseProperty(Data.FNData, Str2, St) = True Then
-                        Str = Str & SQLQuotes(St, DBType.DBStringN) & Mid(SStr, I + 2) ' add the variable in and continue with rest of string
+                        Str = Str & St & Mid(SStr, I + 2) ' add the variable (already an SQL literal) in and continue with rest of string
                     Else
                         MainP.ModuleLog("Error in modWebPart.vb ProcessStrTokensSlickGrid() Invalid query format Token: {{" & Str2 & "}}" & vbCrLf & "Input:" & vbCrLf & InputStr & vbCrLf & "Partial string:" & vbCrLf & Str, SeverityLvl.ErrorNotify, False, False)
                         Return ""
@@ -291,6 +291,9 @@ Module modWebPart
 
                 SQL = Left(SQL, Start_I) + "1=1" + Mid(SQL, End_I)
 
+            Else
+                ' Not in parentheses (e.g. "WHERE {{Fld|int|opt_where}}"): the marker itself becomes 1=1
+                SQL = Left(SQL, I - 1) + "1=1" + Mid(SQL, I + Len("/*--DELWHERE--*/"))
             End If
 
             I = InStr(SQL, "/*--DELWHERE--*/", vbTextCompare)

@@ -19,6 +19,11 @@
                 Redirect="true" AutoPostBack="true" IsPopup="true" PWidth="500" PHeight="300" />
             <cd:RedirectLinkButton ID="lnkRestricted" runat="server" Text="Restricted page" URL="~/Restricted/Secret.aspx" Redirect="true" />
         </p>
+        <p>The same controls given a full address:
+            <cd:RedirectButton ID="btnFullURL" runat="server" Text="Edit group" URL="http://localhost/Security/SecEditGroup.aspx" Redirect="true" />
+            <cd:RedirectLinkButton ID="lnkFullURL" runat="server" Text="Edit user" URL="https://localhost/Security/SecEditUser.aspx" Redirect="true" />
+            <cd:RedirectImageButton ID="imgFullURL" runat="server" ImageUrl="../images/groups.gif" AlternateText="Edit ability" URL="http://localhost/Security/SecEditAbility.aspx" Redirect="true" />
+        </p>
         <p>Person: <cd:PersonPickerTextBox ID="ppPerson" runat="server" Width="250px" /></p>
         <p>Targets: <cd:TargetPickerTextBox ID="tpTargets" runat="server" Width="300px" /></p>
         <p><asp:Button ID="btnPost" runat="server" Text="Post back" /></p>

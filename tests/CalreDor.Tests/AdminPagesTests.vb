@@ -42,7 +42,10 @@ Public Class AdminPagesTests
             Users.Add(SiteClient.NewUser(Name & "u" & i.ToString("00"), "pw"))
         Next
         Dim Page As String = "/Security/SecGrpPermissions.aspx?GID=" & GID & "&VIEW="
-        Browser.GetPage(Page & "AU&A_LID=" & Users(0))
+        ' An action link of the last page: the page's links carry the session's action token (TK).
+        Dim Act = Function(Query As String) Browser.GetPage(Page & Query & "&TK=" & Regex.Match(Browser.LastBody, "TK=(\w+)'").Groups(1).Value)
+        Browser.GetPage(Page & "AU")
+        Act("AU&A_LID=" & Users(0))
         Assert.Equal(1, Count("tblSecGroupPersons WHERE SecGroupID=" & GID))
         Assert.Contains("Group: <span id=""lblGroup"">" & Name & "</span>", Browser.LastBody)
         For Each LoginID In Users.Skip(1)
@@ -60,9 +63,18 @@ Public Class AdminPagesTests
         Assert.Equal("2+", OnPage("LastPage", Nothing))
         Assert.Equal("1", OnPage("FirstPage", Nothing))
         Assert.Equal("2+", OnPage("cmbPage", Fields("cmbPage", "2")))
-        Browser.GetPage(Page & "GU&R_LID=" & Users(10))
+        Dim Removal = Act("GU&R_LID=" & Users(10)).RequestMessage.RequestUri.PathAndQuery
         Assert.Equal(10, Count("tblSecGroupPersons WHERE SecGroupID=" & GID))
         Assert.Contains("<span id=""lblTotalPages"">1</span>", Browser.LastBody)
+        ' Reloading the action's page, or a link without the current token, changes nothing.
+        ExecSQLNonQuery("INSERT INTO tblSecGroupPersons (SecGroupID, LoginID) VALUES (" & GID & ", " & Users(10) & ")")
+        Browser.GetPage(Removal)
+        Browser.GetPage(Page & "GU&R_LID=" & Users(10))
+        Assert.Equal(11, Count("tblSecGroupPersons WHERE SecGroupID=" & GID))
+        ' Names are shown as text.
+        ExecSQLNonQuery("UPDATE tblSecLogins SET DispName=N'Ann <Help Desk>' WHERE LoginID=" & Users(0))
+        Browser.GetPage(Page & "GU")
+        Assert.Contains("<td>Ann &lt;Help Desk&gt;</td>", Browser.LastBody)
 
         ' Pages: a grant shown in GP and AP, then removed by its link.
         ExecSQLNonQuery("INSERT INTO tblSecGroupPermissions (SecGroupID, RelativeURL, MenuName) VALUES (" & GID & ", N'/index.aspx', " & SQLQuotes(Name & "Menu") & ")")
@@ -71,33 +83,33 @@ Public Class AdminPagesTests
         Assert.Contains(Name & "Menu", Browser.LastBody)
         Browser.GetPage(Page & "AP")
         Assert.Contains("Resync Application Files", Browser.LastBody)
-        Browser.GetPage(Page & "GP&R_URL=/index.aspx")
+        Act("GP&R_URL=/index.aspx")
         Assert.Equal(0, Count("tblSecGroupPermissions WHERE SecGroupID=" & GID))
 
         ' Module abilities: add to the group, Update and Reset Group URL copy its URLs, remove.
         Dim Ability As String = Name & "Abl"
         ExecSQLNonQuery("INSERT INTO tblSecModuleAbilities (ModuleName, Ability, RelativeURL) VALUES (" & SQLQuotes(Name) & ", " & SQLQuotes(Ability) & ", N'/Security/SecEditUser.aspx')")
-        Browser.GetPage(Page & "AA&A_M=" & Name & "&A_A=" & Ability)
+        Act("AA&A_M=" & Name & "&A_A=" & Ability)
         Assert.Equal(1, Count("tblSecGroupAbilityWizard WHERE SecGroupID=" & GID))
-        Browser.GetPage(Page & "GA&MAUPDATE=Y")
+        Act("GA&MAUPDATE=Y")
         Assert.Contains("R_M=" & Name & "&R_A=" & Ability, Browser.LastBody)
         Assert.Equal(1, Count("tblSecGroupPermissions WHERE SecGroupID=" & GID & " AND RelativeURL=N'/Security/SecEditUser.aspx'"))
         ExecSQLNonQuery("INSERT INTO tblSecGroupPermissions (SecGroupID, RelativeURL) VALUES (" & GID & ", N'/MySession.aspx')")
-        Browser.GetPage(Page & "GA&MARESET=Y")
+        Act("GA&MARESET=Y")
         Assert.Equal(0, Count("tblSecGroupPermissions WHERE SecGroupID=" & GID & " AND RelativeURL=N'/MySession.aspx'"))
         Assert.Equal(1, Count("tblSecGroupPermissions WHERE SecGroupID=" & GID))
-        Browser.GetPage(Page & "GA&R_M=" & Name & "&R_A=" & Ability)
+        Act("GA&R_M=" & Name & "&R_A=" & Ability)
         Assert.Equal(0, Count("tblSecGroupAbilityWizard WHERE SecGroupID=" & GID))
 
         ' Resync marks what is on disk alive and the rest dead; Remove Dead Links deletes the dead.
         Dim Dead As String = "/" & Name & ".aspx"
         ExecSQLNonQuery("INSERT INTO tblSecGroupPermissions (SecGroupID, RelativeURL) VALUES (" & GID & ", " & SQLQuotes(Dead) & "); UPDATE tblSecGroupPermissions SET DeadLink='T' WHERE RelativeURL=N'/Security/SecEditUser.aspx'")
-        Browser.GetPage(Page & "GP&SYNCH=Y")
+        Act("GP&SYNCH=Y")
         Assert.Equal("F", ExecSQLScalar("SELECT DeadLink FROM tblSecGroupPermissions WHERE SecGroupID=" & GID & " AND RelativeURL=N'/Security/SecEditUser.aspx'"))
         Assert.Equal("T", ExecSQLScalar("SELECT DeadLink FROM tblSecGroupPermissions WHERE RelativeURL=" & SQLQuotes(Dead)))
         Assert.Equal(1, Count("tblSecGroupPermissions WHERE SecGroupID=-1 AND RelativeURL=N'/Security/Pickers/*.*'"))
         Assert.Contains(Dead & " <B>(dead)</B>", Browser.LastBody)
-        Browser.GetPage(Page & "GP&REMOVE=Y")
+        Act("GP&REMOVE=Y")
         Assert.Equal(0, Count("tblSecGroupPermissions WHERE RelativeURL=" & SQLQuotes(Dead)))
         Assert.Equal(1, Count("tblSecGroupPermissions WHERE SecGroupID=" & GID))
         ' Web-part grants are not files: a guest still signs in, a signed-in user still gets his parts.
@@ -253,11 +265,13 @@ Public Class AdminPagesTests
         Assert.Equal({"Kay"}, People())
         Browser.PostBack(Page, Fields("cmbGroups", "3"), "cmbGroups")
         Assert.Contains("No people found.", Browser.LastBody)
+        ' A display name with markup characters is shown as text and handed back as it is.
+        ExecSQLNonQuery("UPDATE tblSecLogins SET DispName=N'Lee & Co <HR>' WHERE UserName=" & SQLQuotes(Name & "Lee"))
         Browser.PostBack(Page, Fields("cmbGroups", CStr(GID), "cmbAlpha", "", "ddlAccStatus", "A"), "cmbGroups")
         Dim LoginID As Integer = ExecSQLScalar("SELECT LoginID FROM tblSecLogins WHERE UserName=" & SQLQuotes(Name & "Lee"))
-        Dim Link As String = Regex.Match(Browser.LastBody, "__doPostBack\(&#39;(DataGrid1\$ctl\d+\$lnkBtn)&#39;,&#39;&#39;\)"">User " & Name & "Lee").Groups(1).Value
+        Dim Link As String = Regex.Match(Browser.LastBody, "__doPostBack\(&#39;(DataGrid1\$ctl\d+\$lnkBtn)&#39;,&#39;&#39;\)"">Lee &amp; Co &lt;HR&gt; \(" & Name & "Lee\)<").Groups(1).Value
         Browser.PostBack(Page, Nothing, Link)
-        Assert.Contains("window.opener.document.forms[0][""ppPerson_txtPerson""].value = 'User " & Name & "Lee (" & Name & "Lee)';window.opener.document.forms[0][""ppPerson_hfld""].value = '" & LoginID & "'; self.close();", Browser.LastBody)
+        Assert.Contains("window.opener.document.forms[0][""ppPerson_txtPerson""].value = '" & Web.HttpUtility.JavaScriptStringEncode("Lee & Co <HR> (" & Name & "Lee)") & "';window.opener.document.forms[0][""ppPerson_hfld""].value = '" & LoginID & "'; self.close();", Browser.LastBody)
 
         ' Save as default: the cookie brings the filter back on the next opening.
         Browser.PostBack(Page, Fields("ddlAccStatus", "D"), "ddlAccStatus")
@@ -311,8 +325,16 @@ Public Class AdminPagesTests
         Assert.DoesNotContain("Restricted page", Browser.LastBody)
         Assert.Contains("PersonPicker.aspx?tid=ppPerson_txtPerson&amp;hid=ppPerson_hfld", Browser.LastBody)
         Assert.Contains("TargetPicker.aspx?tid=tpTargets_txtTarget", Browser.LastBody)
+        ' Full addresses are checked and linked by their path.
+        Assert.Contains("onclick=""window.open(&#39;/Security/SecEditGroup.aspx&#39;,&#39;_self&#39;", Browser.LastBody)
+        Assert.Contains("window.open(&#39;/Security/SecEditAbility.aspx&#39;,&#39;_self&#39;", Browser.LastBody)
+        Assert.Contains("window.open(&#39;/Security/SecEditUser.aspx&#39;,&#39;_self&#39;", Browser.LastBody)
         Browser.PostBack(Page, Nothing, "lnkNewGroup")
         Assert.StartsWith("<script>var lnkNewGroup=window.open('/Security/SecEditGroup.aspx','lnkNewGroup','width=500,height=300", Browser.LastBody)
+        ' The person that the picker fills in comes back with the post.
+        Browser.GetPage(Page)
+        Browser.PostBack(Page, Fields("ppPerson$txtPerson", "User admin (admin)", "ppPerson$hfld", "1"), Button:="btnPost", ButtonValue:="Post back")
+        Assert.Contains("value=""User admin (admin)""", Browser.LastBody)
 
         ' A user outside Administrators may open the page once granted, but sees none of the admin controls.
         Dim Name As String = SiteClient.UniqueName("ce"), User As New SiteClient()

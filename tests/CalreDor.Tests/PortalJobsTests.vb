@@ -52,6 +52,9 @@ Public Class PortalJobsTests
 
         Assert.Equal("Saved", CStr(User.Part("SetMyName.json", New With {.DispName = "New Name"})("RetMsg")))
         Assert.Equal("New Name", ExecSQLScalar("SELECT DispName FROM tblSecLogins WHERE LoginID=" & LoginID))
+        ' A raw body (text/plain, as a cross-domain post sends it): an encoded & stays inside its value.
+        User.Send("POST", "/SetMyName.json", Body:=New Http.StringContent("data=" & Uri.EscapeDataString("{""DispName"":""Tom & Jerry""}"), Text.Encoding.UTF8, "text/plain"))
+        Assert.Equal("Tom & Jerry", ExecSQLScalar("SELECT DispName FROM tblSecLogins WHERE LoginID=" & LoginID))
         Assert.Equal(-1, CInt(User.Part("UserNameFree.json", New With {.UserName = SiteClient.UniqueName("free")})("RetVal")))
         Assert.Equal(10010, CInt(User.Part("UserNameFree.json", New With {.UserName = Name}, Status)("RetVal")))
         Assert.Equal(403, Status)
@@ -107,6 +110,7 @@ Public Class PortalJobsTests
 
         Dim Top As String = Nothing, Name As String = Nothing
         Dim User = UserWithMenu(Top, Name)
+        ExecSQLNonQuery("INSERT INTO tblSecGroupPermissions (SecGroupID, RelativeURL, MenuName, MenuType) SELECT SecGroupID, N'/t/lab.aspx', " & SQLQuotes(Top & "\R&D <Lab>") & ", N'Text' FROM tblSecGroups WHERE SecGroupName=" & SQLQuotes(Top))
         Dim Resp = User.GetPage("/index.aspx?Redirect=/" & Top & "/plain.aspx")
         Assert.Equal("/index.aspx", SiteClient.RedirectedTo(Resp))
         User.GetPage("/index.aspx")
@@ -114,6 +118,7 @@ Public Class PortalJobsTests
         Assert.Contains("id=""lnk" & Top & """", User.LastBody)
         Assert.Contains("<div class='submenu' id='lnk" & Top & "s'", User.LastBody)
         Assert.Contains("LinkTo('/" & Top & "/all.aspx'", User.LastBody)
+        Assert.Contains("R&amp;D &lt;Lab&gt;</a>", User.LastBody)
         Assert.DoesNotContain("/" & Top & "/mobile.aspx", User.LastBody)
         Assert.Contains("src=""/" & Top & "/plain.aspx""", User.LastBody)
         User.GetPage("/index.aspx")

@@ -62,6 +62,14 @@ Public Class RulesTests
         SQL = ProcessStrTokens("UPDATE tblSecLogins SET DispName={{Name|nvarchar}}, MaxFailedLogins={{Max|int|opt_set}} WHERE LoginID={{MaxFailed|int}}", Data)
         Assert.Equal("UPDATE tblSecLogins SET DispName=N'O''Neil' WHERE LoginID=3", SQL)
         Assert.Equal("", ProcessStrTokens("SELECT {{Unknown|int}}", Data))
+        ' An optional field outside parentheses ("WHERE {{Fld|int|opt_where}}") becomes 1=1.
+        Dim PlainWhere = Threading.Tasks.Task.Run(Function() ProcessStrTokens("SELECT 1 WHERE {{Missing|int|opt_where}}", New ExpandoObject()))
+        Assert.True(PlainWhere.Wait(10000))
+        Assert.Equal("SELECT 1 WHERE 1=1", PlainWhere.Result)
+        ' A slick-grid token read from the nested FNData object is quoted once.
+        Dim Grid As Object = New ExpandoObject()
+        Grid.FNData = Data
+        Assert.Equal("SELECT 1 WHERE Name=N'O''Neil'", ProcessStrTokensSlickGrid("SELECT 1 WHERE Name={{Name|nvarchar}}", Grid, "", ""))
     End Sub
 
     <Fact>
@@ -85,6 +93,9 @@ Public Class RulesTests
         Assert.Equal("hello", SimpleDecrypt(SimpleEncrypt("hello", "help desk phrase"), "help desk phrase"))
         Assert.Equal("5|/x.aspx", SimpleDecrypt_URLSafe(SimpleEncrypt_URLSafe("5|/x.aspx", "help desk phrase", Now.AddMinutes(5)), "help desk phrase"))
         Assert.Equal("", NZStr(SimpleDecrypt_URLSafe(SimpleEncrypt_URLSafe("5|/x.aspx", "help desk phrase", Now.AddMinutes(-5)), "help desk phrase")))
+        ' A key without its "|" gives "" as the other helpers do; a wrong passphrase gives the cipher's own error.
+        Assert.Equal("", SimpleDecrypt_URLSafe("no separator", "help desk phrase"))
+        Assert.Throws(Of Security.Cryptography.CryptographicException)(Function() New cTripleDES("other phrase").DecryptFrAlphaNum(DES.EncryptToAlphaNum("hello")))
     End Sub
 
     <Fact>

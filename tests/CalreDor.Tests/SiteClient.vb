@@ -15,9 +15,10 @@ Public Class SiteClient
         Client.Timeout = TimeSpan.FromSeconds(100)
     End Sub
 
-    Public Function Send(ByVal Method As String, ByVal Path As String, Optional ByVal Form As IEnumerable(Of KeyValuePair(Of String, String)) = Nothing, Optional ByVal Headers As Dictionary(Of String, String) = Nothing) As HttpResponseMessage
+    Public Function Send(ByVal Method As String, ByVal Path As String, Optional ByVal Form As IEnumerable(Of KeyValuePair(Of String, String)) = Nothing, Optional ByVal Headers As Dictionary(Of String, String) = Nothing, Optional ByVal Body As HttpContent = Nothing) As HttpResponseMessage
         Dim Req As New HttpRequestMessage(New HttpMethod(Method), BaseURL & Path)
         If Form IsNot Nothing Then Req.Content = New FormUrlEncodedContent(Form)
+        If Body IsNot Nothing Then Req.Content = Body
         If Headers IsNot Nothing Then
             For Each H In Headers
                 Req.Headers.TryAddWithoutValidation(H.Key, H.Value)
