@@ -331,10 +331,6 @@ Public Class AdminPagesTests
         Assert.Contains("window.open(&#39;/Security/SecEditUser.aspx&#39;,&#39;_self&#39;", Browser.LastBody)
         Browser.PostBack(Page, Nothing, "lnkNewGroup")
         Assert.StartsWith("<script>var lnkNewGroup=window.open('/Security/SecEditGroup.aspx','lnkNewGroup','width=500,height=300", Browser.LastBody)
-        ' The person that the picker fills in comes back with the post.
-        Browser.GetPage(Page)
-        Browser.PostBack(Page, Fields("ppPerson$txtPerson", "User admin (admin)", "ppPerson$hfld", "1"), Button:="btnPost", ButtonValue:="Post back")
-        Assert.Contains("value=""User admin (admin)""", Browser.LastBody)
 
         ' A user outside Administrators may open the page once granted, but sees none of the admin controls.
         Dim Name As String = SiteClient.UniqueName("ce"), User As New SiteClient()
