@@ -234,7 +234,6 @@ Public Class RedirectButton
     <Bindable(False), Category("Data")> _
     Public ReadOnly Property FullURL As String
         Get
-            Dim result As String
             If Me.ViewState("FullURL") Is Nothing Then
                 Try
                     If Regex.IsMatch(Me.URL, "https?\:\/\/", _
@@ -267,8 +266,7 @@ Public Class RedirectButton
                     Me.ViewState("FullURL") = Nothing
                 End Try
             End If
-            result = modData.NZStr(Me.ViewState("FullURL"), "")
-            Return result
+            Return modData.NZStr(Me.ViewState("FullURL"), "")
         End Get
     End Property
 

@@ -209,8 +209,7 @@ L0:
 	End Sub
 
 	Friend Function GetPagingDT() As DataTable
-		Dim dt As DataTable = GetPagingDT(NZInt(cmbPage.SelectedValue, 0), iPageSize)
-		Return dt
+		Return GetPagingDT(NZInt(cmbPage.SelectedValue, 0), iPageSize)
 	End Function
 
 	Friend Function GetPagingDT(PageNo As Integer, PageSize As Integer) As DataTable
@@ -254,8 +253,7 @@ L0:
 	End Function
 
 	Friend Function GetPagingSQL() As String
-		Dim strSQL As String = GetPagingSQL(NZInt(cmbPage.SelectedValue, 0), iPageSize)
-		Return strSQL
+		Return GetPagingSQL(NZInt(cmbPage.SelectedValue, 0), iPageSize)
 	End Function
 
 	Friend Function GetPagingSQL(PageNo As Integer, PageSize As Integer) As String
@@ -1596,8 +1594,7 @@ L1:
 
     'Removes everything that is not 0-9 a-z A-Z _ or -
     Friend Function OnlyAlphaNum(ByVal InputStr As String) As String
-        Dim sanitizedStr As String = Regex.Replace(InputStr, "[^a-zA-Z0-9_\-]", "")
-        Return sanitizedStr
+        Return Regex.Replace(InputStr, "[^a-zA-Z0-9_\-]", "")
     End Function
 
 #End Region
