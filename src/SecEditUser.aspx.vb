@@ -219,7 +219,7 @@ LoadInitialDataERR:
                 ' A blank or non-numeric limit is sent as -1.
                 Main.UpdateUserMaxFailedLogins(LoginID, IIf(IsNumeric(Trim(txtMaxFailedLogins.Text)), Trim(txtMaxFailedLogins.Text), -1))
                 If Len(txtPassword1.Text) > 0 Then
-                    Main.ChangeUsernamePassword(CInt(LoginID), txtPassword1.Text, txtUserName.Text)
+                    Main.ChangeUsernamePassword(LoginID, txtPassword1.Text, txtUserName.Text)
                 End If
             Else    'Add new user
                 ' A result of 0 or less means the user was not added. The groups are then not
@@ -234,7 +234,7 @@ LoadInitialDataERR:
                 Main.RemoveUserGroups(LoginID)
                 For Each LI As ListItem In lstSecGroups.Items
                     ' Everyone is skipped here, so it is never written as a membership row.
-                    If CDbl(LI.Value) <> EveryoneGroupID Then
+                    If LI.Value <> EveryoneGroupID Then
                         Main.AddUserToGroup(LoginID, CInt(LI.Value))
                     End If
                 Next

@@ -161,7 +161,7 @@ Public Class TargetPicker
 
         ' A zero count shows the no-records label but still binds the empty table, which clears
         ' old rows.
-        If ExecSQLDR(strSQL, dt, 240, False, "") > 0 Then
+        If ExecSQLDR(strSQL, dt) > 0 Then
             lblNoRecords.Visible = False
 
             For Each dr In dt.Rows
@@ -330,8 +330,8 @@ Public Class TargetPicker
             myCookie = Request.Cookies("IGWAS" & GetCurrentLoginID)
 
             If Not myCookie Is Nothing Then
-                cmbGroups.SelectedValue = CStr(myCookie.Values("TgtPckGrp"))
-                cmbAlpha.SelectedValue = CStr(myCookie.Values("TgtPckAlpha"))
+                cmbGroups.SelectedValue = myCookie.Values("TgtPckGrp")
+                cmbAlpha.SelectedValue = myCookie.Values("TgtPckAlpha")
             End If
         End If
 
