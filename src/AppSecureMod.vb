@@ -88,7 +88,7 @@ L_ERR:
 
         Context = HttpContext.Current
 
-        If ForceHTTPS <> 0 Then
+        If ForceHTTPS <> HttpsRedirect.None Then
             If Context.Request.IsSecureConnection Then
                 'Use ForceHTTPS to allow multiple URLs to work within an applications without redirecting the URL in the address bar (when would they ever want something like that?) 
                 'http://strictforwebsecurity.com/how-to-enable-transport-security-in-your-application/

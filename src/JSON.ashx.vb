@@ -35,7 +35,7 @@ Public Class JSON
                 If ResultCode = 1 Then
                     SendJSON(ResultCodes.Success, ErrMsg, NewFlowID, False, True)
                 Else
-                    SendJSON(10000 + ResultCode, ErrMsg, NewFlowID, False, True)
+                    SendJSON(ResultCodes.Custom + ResultCode, ErrMsg, NewFlowID, False, True)
                 End If
 
             Case Is = "Login2FA"
@@ -43,21 +43,21 @@ Public Class JSON
                 If ResultCode = 1 Then
                     SendJSON(ResultCodes.Success, ErrMsg, NewFlowID, False, True)
                 Else
-                    SendJSON(10000 + ResultCode, ErrMsg, NewFlowID, False, True)
+                    SendJSON(ResultCodes.Custom + ResultCode, ErrMsg, NewFlowID, False, True)
                 End If
             Case Is = "LoginTnC"
                 ResultCode = LoginUserTnCApproval(False, NewFlowID)
                 If ResultCode = 1 Then
                     SendJSON(ResultCodes.Success, ErrMsg, NewFlowID, False, True)
                 Else
-                    SendJSON(10000 + ResultCode, ErrMsg, NewFlowID, False, True)
+                    SendJSON(ResultCodes.Custom + ResultCode, ErrMsg, NewFlowID, False, True)
                 End If
             Case Is = "LoginTnC_X"
                 ResultCode = LoginUserTnCNoApproval(False, NewFlowID)
                 If ResultCode = 1 Then
                     SendJSON(ResultCodes.Success, ErrMsg, NewFlowID, False, True)
                 Else
-                    SendJSON(10000 + ResultCode, ErrMsg, NewFlowID, False, True)
+                    SendJSON(ResultCodes.Custom + ResultCode, ErrMsg, NewFlowID, False, True)
                 End If
             Case Is = "Logout"
                 Result = String.Empty

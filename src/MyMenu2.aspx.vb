@@ -79,7 +79,7 @@ Public Class MyMenu2
             If HasMobileAccess And IsMobileAccess() And _
             GetMobileAccessPreference() <> MobileAccessPref.PreferDefault Then
                 If Len(GetCurContext()) <= 0 Then
-                    SetCurContext("Mobile")
+                    SetCurContext(MobileContext)
                 End If
                 Content.Attributes("src") = ""
                 Response.Redirect("index_Mobile.aspx")

@@ -49,7 +49,7 @@ Public Module modLogging
                 If ForceLogToTxtFile Or _DebugLvl >= NotifySeverityLevel Then _LogToTxt(LogData, strFullPath)
         End Select
 
-        If CInt(NotifySeverityLevel) <= 100 AndAlso Not ForceDoNotLogToDB Then
+        If NotifySeverityLevel <= SeverityLvl.ErrorLogOnly AndAlso Not ForceDoNotLogToDB Then
             ExecSQLNonQuery("INSERT INTO tblMainLogs (LogBy,LogModuleCategory,Details,NotifySeverityLvl) VALUES (" & Main.GetCurrentLoginID() & "," & SQLQuotes(LogModuleCategory, DBType.DBStringN) & "," & SQLQuotes(LogData, DBType.DBStringN) & "," & CInt(NotifySeverityLevel) & ")", 240, False, "")
         End If
     End Sub
@@ -86,7 +86,7 @@ Public Module modLogging
                 If ForceLogToTxtFile Or _DebugLvl >= NotifySeverityLevel Then _LogToTxt(strExceptionData, strFullPath)
         End Select
 
-        If CInt(NotifySeverityLevel) <= 100 AndAlso Not ForceDoNotLogToDB Then
+        If NotifySeverityLevel <= SeverityLvl.ErrorLogOnly AndAlso Not ForceDoNotLogToDB Then
             ExecSQLNonQuery("INSERT INTO tblMainLogs (LogBy,LogModuleCategory,Details,NotifySeverityLvl) VALUES (" & Main.GetCurrentLoginID() & "," & SQLQuotes(LogModuleCategory, DBType.DBStringN) & "," & SQLQuotes(strExceptionData, DBType.DBStringN) & "," & CInt(NotifySeverityLevel) & ")", 240, False, "")
         End If
     End Sub
