@@ -22,9 +22,9 @@ Public Class AppSecureMod
         AddHandler context.PostRequestHandlerExecute, AddressOf MyPostRequestHandlerExecute
 
         'Wire up the Session_Start 
-        Dim Session_Start As SessionStateModule = CType(context.Modules("Session"), SessionStateModule)
-        If Session_Start IsNot Nothing Then
-            AddHandler Session_Start.Start, AddressOf Me.Session_Start
+        Dim SessionMod As SessionStateModule = CType(context.Modules("Session"), SessionStateModule)
+        If SessionMod IsNot Nothing Then
+            AddHandler SessionMod.Start, AddressOf Me.Session_Start
         Else
             'Under Mono the modules are not reachable while they are initialised: a new session is met once its state is acquired
             AddHandler context.PostAcquireRequestState, Sub(s, e) If HttpContext.Current.Session IsNot Nothing AndAlso HttpContext.Current.Session.IsNewSession Then Me.Session_Start(s, e)

@@ -212,8 +212,7 @@ Err_:
     End Sub
 
     Private Sub btnUpdate_Click(sender As Object, e As EventArgs) Handles btnUpdate.Click
-        Dim sRes As String
-        Dim singleSetting As String
+        Dim sTargetFrame As String
 
         If Me.Page.IsValid = False Then Exit Sub
         ' The old row is always removed first, so saving with Grant unchecked revokes access, and
@@ -221,21 +220,21 @@ Err_:
         RemoveResourceFrGroup(cmbSecGroup.SelectedValue, txtURL.ToolTip)
 
         If Grant.Checked Then
-            singleSetting = txtFrameTarget.Text
+            sTargetFrame = txtFrameTarget.Text
             If PopupSetting.Checked And PopupSetting.Enabled Then
                 ' Builds the popup feature list after a "|" that UpdateUI splits back apart. Top
                 ' and left are script fragments meant to sit inside a quoted string. Because +
                 ' binds tighter than &, the top offset is height+40, plus another 40 with the
                 ' status bar. For example, height 300 with status gives
                 ' "top='+(screen.height-380)/2+'".
-                singleSetting = singleSetting & "|status=" & IIf(StatusBar.Checked, "yes", "no") & ",scrollbars=" &
+                sTargetFrame = sTargetFrame & "|status=" & IIf(StatusBar.Checked, "yes", "no") & ",scrollbars=" &
                                         IIf(ScrollBars.Checked, "yes", "no") & ",resizable=" & IIf(Resizable.Checked, "yes", "no") &
                                         ",top='+(screen.height-" & CInt(Trim(txtHeight.Text)) + 40 + IIf(StatusBar.Checked, 40, 0) &
                                         ")/2+',left='+(screen.width-" & CInt(Trim(txtWidth.Text)) &
                                         ")/2+',width=" & CInt(Trim(txtWidth.Text)) & ",height=" & CInt(Trim(txtHeight.Text))
             End If
             AddResourceToGroup(cmbSecGroup.SelectedValue, txtURL.Text, IIf(Len(txtMenuName.Text) > 0, txtMenuName.Text, ""), cmbMenuType.SelectedValue,
-                             singleSetting, txtDefaultCss.Text, txtMouseOverCss.Text, txtContext.Text)
+                             sTargetFrame, txtDefaultCss.Text, txtMouseOverCss.Text, txtContext.Text)
         End If
         GoBack()
     End Sub

@@ -120,7 +120,7 @@ L0:
         ' close and release the streams
         memStream.Close()
         cryptStream.Close()
-        ' hand back the encrypted buffer
+        ' hand back the transformed buffer
         Return result
 L0:
         Dim Ex As Exception = Err.GetException()

@@ -670,12 +670,12 @@ Module modData
     ''' <param name="AdditionalFieldPartSQL">Additional Insert Field SQL</param>
     ''' <param name="AdditionalValuePartSQL">Additional Insert Value SQL</param>
     Friend Function PG_GetInsertSQL(ByRef CtrlColl As ControlCollection, ByVal upd_grp As String, ByVal TableName As String, Optional AdditionalFieldPartSQL As String = "", Optional AdditionalValuePartSQL As String = "") As String
-        Dim OutputUpdateSQL As String = String.Empty
+        Dim OutputInsertSQL As String = String.Empty
         PG_GetInsertPartSQL(CtrlColl, upd_grp, AdditionalFieldPartSQL, AdditionalValuePartSQL)
         If Len(AdditionalFieldPartSQL) > 0 Then
-            OutputUpdateSQL = "INSERT INTO " & TableName & " (" & AdditionalFieldPartSQL & ") VALUES (" & AdditionalValuePartSQL & ")"
+            OutputInsertSQL = "INSERT INTO " & TableName & " (" & AdditionalFieldPartSQL & ") VALUES (" & AdditionalValuePartSQL & ")"
         End If
-        Return OutputUpdateSQL
+        Return OutputInsertSQL
     End Function
     ''' <summary>
     ''' Call PG_GetUpdateSQL to get full valid UPDATE SQL<br />

@@ -152,39 +152,39 @@ Module modWebPart
         Dim St As String
         Dim SStr As String
         Dim Str As String = ""
-        Dim Str2 As String
+        Dim TokenStr As String
         For Each SStr In Arr
             I = InStr(SStr, "}}")
             If I > 0 Then
                 ' we've found {{ }} token
-                Str2 = Left(SStr, (I - 1))
+                TokenStr = Left(SStr, (I - 1))
                 St = ""
-                If Len(Str2) > 0 Then
-                    If StrComp(Str2, "@@LoginID", vbTextCompare) = 0 Then
+                If Len(TokenStr) > 0 Then
+                    If StrComp(TokenStr, "@@LoginID", vbTextCompare) = 0 Then
                         Str = Str & CStr(Main.GetCurrentLoginID()) & Mid(SStr, I + 2)
-                    ElseIf StrComp(Str2, "@@Username", vbTextCompare) = 0 Then
+                    ElseIf StrComp(TokenStr, "@@Username", vbTextCompare) = 0 Then
                         Str = Str & SQLQuotes(Main.GetCurrentUserName(), DBType.DBStringN) & Mid(SStr, I + 2)
-                    ElseIf StrComp(Str2, "@@EntityID", vbTextCompare) = 0 Then
+                    ElseIf StrComp(TokenStr, "@@EntityID", vbTextCompare) = 0 Then
                         Str = Str & SQLQuotes(Main.GetCurrentEntityID(), DBType.DBStringN) & Mid(SStr, I + 2)
-                    ElseIf StrComp(Str2, "@@DefaultRoleID", vbTextCompare) = 0 Then
+                    ElseIf StrComp(TokenStr, "@@DefaultRoleID", vbTextCompare) = 0 Then
                         Str = Str & SQLQuotes(Main.GetCurrentDefaultRoleID(), DBType.DBStringN) & Mid(SStr, I + 2)
-                    ElseIf StrComp(Str2, "@@AsyncKey", vbTextCompare) = 0 Then
+                    ElseIf StrComp(TokenStr, "@@AsyncKey", vbTextCompare) = 0 Then
                         Str = Str & SQLQuotes(AsyncKey, DBType.DBStringN) & Mid(SStr, I + 2)
 
-                    ElseIf StrComp(Str2, "@@RequestID", vbTextCompare) = 0 Then
+                    ElseIf StrComp(TokenStr, "@@RequestID", vbTextCompare) = 0 Then
                         Str = Str & SQLQuotes(RequestID.ToString(), DBType.DBStringN) & Mid(SStr, I + 2)
-                    ElseIf StrComp(Str2, "@@DeviceID", vbTextCompare) = 0 Then
+                    ElseIf StrComp(TokenStr, "@@DeviceID", vbTextCompare) = 0 Then
                         Str = Str & SQLQuotes(Main.GetCurrentDeviceID(), DBType.DBStringN) & Mid(SStr, I + 2)
 
-                    ElseIf StrComp(Str2, "@@ReqIPAddr", vbTextCompare) = 0 Then
+                    ElseIf StrComp(TokenStr, "@@ReqIPAddr", vbTextCompare) = 0 Then
                         Dim ReqIPAddr As String = Left(NZStr(System.Web.HttpContext.Current.Request.UserHostAddress, ""), 50)
                         Str = Str & SQLQuotes(ReqIPAddr, DBType.DBStringN) & Mid(SStr, I + 2)
 
-                    ElseIf _ParseProperty(Data, Str2, St) Then
+                    ElseIf _ParseProperty(Data, TokenStr, St) Then
                         Str = Str & St & Mid(SStr, I + 2) ' add the variable in and continue with rest of string
 
                     Else
-                        MainP.ModuleLog("Error in modWebPart.vb ProcessStrTokens() Invalid query format Token: {{" & Str2 & "}}" & vbCrLf & "Input:" & vbCrLf & InputStr & vbCrLf & "Partial string:" & vbCrLf & Str, SeverityLvl.ErrorNotify, False, False)
+                        MainP.ModuleLog("Error in modWebPart.vb ProcessStrTokens() Invalid query format Token: {{" & TokenStr & "}}" & vbCrLf & "Input:" & vbCrLf & InputStr & vbCrLf & "Partial string:" & vbCrLf & Str, SeverityLvl.ErrorNotify, False, False)
                         Return ""
                     End If
                 Else
@@ -218,7 +218,7 @@ Module modWebPart
         Dim I As Integer
         Dim St As String
         Dim Str As String = ""
-        Dim Str2 As String
+        Dim TokenStr As String
         Dim LoginID As Integer
         LoginID = Main.GetCurrentLoginID
         Dim Arr As String() = InputStr.Split(New String() {"{{"}, StringSplitOptions.None)
@@ -227,29 +227,29 @@ Module modWebPart
             I = InStr(SStr, "}}")
             If I > 0 Then
                 ' we've found {{ }} token
-                Str2 = Left(SStr, (I - 1))
+                TokenStr = Left(SStr, (I - 1))
                 St = ""
-                If Len(Str2) > 0 Then
-                    If StrComp(Str2, "@@LoginID", vbTextCompare) = 0 Then
+                If Len(TokenStr) > 0 Then
+                    If StrComp(TokenStr, "@@LoginID", vbTextCompare) = 0 Then
                         Str = Str & CStr(LoginID) & Mid(SStr, I + 2)
-                    ElseIf StrComp(Str2, "@@Username", vbTextCompare) = 0 Then
+                    ElseIf StrComp(TokenStr, "@@Username", vbTextCompare) = 0 Then
                         Str = Str & SQLQuotes(Main.GetCurrentUserName(), DBType.DBStringN) & Mid(SStr, I + 2)
-                    ElseIf StrComp(Str2, "@@DbColNames", vbTextCompare) = 0 Then ' a long string eg StaffNo, FullName... -- replaces {{@@DbColNamesUI}}. This version is joined to SGStandardColumnOptions on ColContents = TableName
+                    ElseIf StrComp(TokenStr, "@@DbColNames", vbTextCompare) = 0 Then ' a long string eg StaffNo, FullName... -- replaces {{@@DbColNamesUI}}. This version is joined to SGStandardColumnOptions on ColContents = TableName
                         Str = Str & DbColNames & Mid(SStr, I + 2)
-                    ElseIf StrComp(Str2, "@@DbColNamesUI", vbTextCompare) = 0 Then ' Eg __StaffNo, __DiscontinueYN,... -- replaces {{@@DbColNames}}
+                    ElseIf StrComp(TokenStr, "@@DbColNamesUI", vbTextCompare) = 0 Then ' Eg __StaffNo, __DiscontinueYN,... -- replaces {{@@DbColNames}}
                         Str = Str & NZStr(ExecSQLScalar("SELECT [dbo].[fnMain_GetModuleSlickGridDBColNames](" & SQLQuotes(ModKey, DBType.DBStringN) & ", " & LoginID & ", 0, 1)", 240, False, ""), "") & Mid(SStr, I + 2)
-                    ElseIf StrComp(Str2, "@@FldName", vbTextCompare) = 0 Then
+                    ElseIf StrComp(TokenStr, "@@FldName", vbTextCompare) = 0 Then
                         GetProperty(Data, "FldName", St, True)
                         Str = Str & SanitizeField(St, 50, True) & Mid(SStr, I + 2)
                         ' now special case to allow FldName to specify JFN in order to get extra context that is used sometimes. This removes the need referred to above and makes this a bit more flexible (but still not very)
-                    ElseIf StrComp(Str2, "@@DeviceID", vbTextCompare) = 0 Then
+                    ElseIf StrComp(TokenStr, "@@DeviceID", vbTextCompare) = 0 Then
                         Str = Str & SQLQuotes(Main.GetCurrentDeviceID(), DBType.DBStringN) & Mid(SStr, I + 2)
-                    ElseIf _ParseProperty(Data, Str2, St) Then
+                    ElseIf _ParseProperty(Data, TokenStr, St) Then
                         Str = Str & St & Mid(SStr, I + 2) ' add the variable in and continue with rest of string
-                    ElseIf HasProperty(Data, "FNData") AndAlso _ParseProperty(Data.FNData, Str2, St) = True Then
+                    ElseIf HasProperty(Data, "FNData") AndAlso _ParseProperty(Data.FNData, TokenStr, St) = True Then
                         Str = Str & St & Mid(SStr, I + 2) ' add the variable (already an SQL literal) in and continue with rest of string
                     Else
-                        MainP.ModuleLog("Error in modWebPart.vb ProcessStrTokensSlickGrid() Invalid query format Token: {{" & Str2 & "}}" & vbCrLf & "Input:" & vbCrLf & InputStr & vbCrLf & "Partial string:" & vbCrLf & Str, SeverityLvl.ErrorNotify, False, False)
+                        MainP.ModuleLog("Error in modWebPart.vb ProcessStrTokensSlickGrid() Invalid query format Token: {{" & TokenStr & "}}" & vbCrLf & "Input:" & vbCrLf & InputStr & vbCrLf & "Partial string:" & vbCrLf & Str, SeverityLvl.ErrorNotify, False, False)
                         Return ""
                     End If
                 Else
