@@ -1,7 +1,7 @@
 Imports System.Data
 Imports System.Text.RegularExpressions
 
-' Jobs 10-17 through the running site (./site.sh start): the admin pages, the pickers and the
+' Through the running site (./site.sh start): the admin pages, the pickers and the
 ' access-aware controls, signed in as the seeded administrator and posted back as a browser does.
 <Collection("Site")>
 Public Class AdminPagesTests

@@ -1,4 +1,4 @@
-' Job 18: directory log-in through the Login web part, against the directory stand-in (stubs/LdapServer:
+' Directory log-in through the Login web part, against the directory stand-in (stubs/LdapServer:
 ' jdoe in Portal Users and Staff) with group sync on (Web.config: spSec_ExtAuthGroupSync).
 <Collection("Site")>
 Public Class DirectoryLoginTests

@@ -1,7 +1,7 @@
 Imports System.Net
 Imports System.Text.RegularExpressions
 
-' Job 4: the JSON.ashx log-in actions through their web parts on the running site.
+' The JSON.ashx log-in actions through their web parts on the running site.
 <Collection("Site")>
 Public Class LoginJobsTests
 

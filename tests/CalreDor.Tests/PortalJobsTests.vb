@@ -1,6 +1,6 @@
 Imports System.Net
 
-' Jobs 5-9: CanAccess and GetMenu, JSONDB web parts, impersonation, log-out and the menu frame.
+' CanAccess and GetMenu, JSONDB web parts, impersonation, log-out and the menu frame.
 <Collection("Site")>
 Public Class PortalJobsTests
 

@@ -1,7 +1,7 @@
 Imports System.Net
 Imports System.Text.RegularExpressions
 
-' Jobs 1-9 through the running site (./site.sh start), as a browser or an AJAX client uses them.
+' Start, page guard and web parts through the running site (./site.sh start), as a browser or an AJAX client uses them.
 <Collection("Site")>
 Public Class SiteJobsTests
 
