@@ -41,6 +41,7 @@ start() {
   dotnet build "$ROOT/src/CalreDor.vbproj" -nologo -v q
   dotnet build "$ROOT/stubs/SqlServer" -c Release -nologo -v q
   dotnet build "$ROOT/stubs/LdapServer" -c Release -nologo -v q
+  dotnet build "$ROOT/host/HostLauncher" -nologo -v q
   start_bg sqlserver dotnet "$ROOT/stubs/SqlServer/bin/Release/net10.0/SqlServerStandIn.dll" --script "$ROOT/src/Database/Security.sql"
   start_bg ldap dotnet "$ROOT/stubs/LdapServer/bin/Release/net10.0/LdapServer.dll"
   wait_port 14330 sqlserver
@@ -48,13 +49,11 @@ start() {
   export VBC_EXE=${NUGET_PACKAGES:-$HOME/.nuget/packages}/microsoft.codedom.providers.dotnetcompilerplatform/3.11.1/tools/Roslyn472/vbc.exe
   export PATH=$ROOT/host:$PATH MONO_IOMAP=all
   mkdir -p /tmp/CalreDorLogs
-  # A copy, so that Mono reads host/fastcgi-mono-server4.exe.config beside it (legacy unhandled-exception
-  # policy); preemptive thread suspension, as with the default (hybrid) a Thread.Abort by Mono's LDAP
-  # client of its reader thread while that thread ends can abort the runtime.
+  # Through host/HostLauncher (legacy unhandled-exception policy and a handler for exceptions on Mono's
+  # LDAP reader threads); preemptive thread suspension, as with the default (hybrid) a Thread.Abort by
+  # Mono's LDAP client of its reader thread while that thread ends can abort the runtime.
   export MONO_THREADS_SUSPEND=preemptive
-  cp -fL /usr/lib/mono/4.5/fastcgi-mono-server4.exe "$RUN/"
-  cp -f "$ROOT/host/fastcgi-mono-server4.exe.config" "$RUN/"
-  start_bg fastcgi mono "$RUN/fastcgi-mono-server4.exe" /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:$FCGI /loglevels=Standard /printlog=True
+  start_bg fastcgi mono "$ROOT/host/HostLauncher/bin/Debug/net48/HostLauncher.exe" /usr/lib/mono/4.5/fastcgi-mono-server4.exe /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:$FCGI /loglevels=Standard /printlog=True
   wait_port "$FCGI" fastcgi
   sed -e "s|@ROOT@|$ROOT|g" -e "s|@RUN@|$RUN|g" -e "s|@PORT@|$PORT|g" -e "s|@FCGI@|$FCGI|g" "$ROOT/host/nginx.conf" > "$RUN/nginx.conf"
   nginx -c "$RUN/nginx.conf"

@@ -25,7 +25,8 @@ Public Class DirectoryLoginTests
     End Sub
 
     ' Mono's LDAP client throws on its reader thread when a connection closes, then aborts it; the host
-    ' runs with the legacy unhandled-exception policy and preemptive suspension (site.sh) to stay up.
+    ' runs with the legacy unhandled-exception policy, a handler for such exceptions and preemptive
+    ' suspension (site.sh, host/HostLauncher) to stay up.
     <Fact>
     Public Sub SiteKeepsAnsweringAfterManyDirectoryLogins()
         For i As Integer = 1 To 25
