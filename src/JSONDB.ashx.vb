@@ -19,7 +19,7 @@ Public Class JSONDB
         'The SQL comes from the web part's HandlerURL (tblSecWebParts), never from the request's own query string
         Dim WPI As WebPartInfo = Nothing
         _WebParts.TryGetValue(NZStr(context.Items("WebPartID"), ""), WPI)
-        Dim PartQS As NameValueCollection = HttpUtility.ParseQueryString(Mid(NZStr(WPI.HandlerURL, ""), InStr(NZStr(WPI.HandlerURL, ""), "?") + 1))
+        Dim PartQS As NameValueCollection = HttpUtility.ParseQueryString(Mid(WPI.HandlerURL, InStr(WPI.HandlerURL, "?") + 1))
         PartSQL = NZStr(PartQS("PartSQL"), "")
         If Len(PartSQL) = 0 Then PartSQL = NZStr(PartQS("Action"), "")
         PartSQL = ProcessStrTokens(PartSQL, dyData, Nothing, Nothing)
